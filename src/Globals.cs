@@ -50,6 +50,29 @@ namespace CrmSynchAddIn
 
         public enum SynchType { Contacts, Calendar };
 
+        /// <summary>
+        /// AutoSyncInterval values, as Utils.GetAutoSyncInterval gives them.
+        /// </summary>
+        public enum Interval { Hourly = 0, Daily = 1, Weekly = 2, Monthly = 3, FiveMin = 5, FifteenMin = 15, ThirtyMin = 30 };
+
+        /// <summary>
+        /// PR_SENSITIVITY values passed to Utils.SetSensitivity.
+        /// </summary>
+        public static class Sensitivity
+        {
+            public const int Normal = 0;
+            public const int Private = 2;
+        }
+
+        /// <summary>
+        /// Thresholds the Logger compares LogLevel with.
+        /// </summary>
+        public static class eLogLevel
+        {
+            public const System.Diagnostics.EventLogEntryType Warning = System.Diagnostics.EventLogEntryType.Warning;
+            public const System.Diagnostics.EventLogEntryType Info = System.Diagnostics.EventLogEntryType.Information;
+        }
+
         // Property set IDs
         public const string PropSetId3    = "{00062004-0000-0000-C000-000000000046}";
         public const string PropSetId4    = "{00062002-0000-0000-C000-000000000046}";

@@ -54,6 +54,17 @@ Partial Public Class frmWait
 
   Private Delegate Sub EndDelegate()
   ''' <summary>
+  ''' Closes the form on the thread that created it, stopping Timer1 first.
+  ''' </summary>
+  Private Sub SelfClose()
+    If Me.InvokeRequired Then
+      Me.Invoke(New EndDelegate(AddressOf SelfClose))
+    Else
+      Timer1.Enabled = False
+      Me.Close()
+    End If
+  End Sub
+  ''' <summary>
   ''' The bar fills in steps of 5, reaching 100 after 20 ticks, then slides right 10 pixels a tick
   ''' while narrowing; at 290 pixels wide that takes 29 ticks before it resets.
   ''' </summary>

@@ -3,8 +3,8 @@ Imports Microsoft.Office.Interop
 Namespace CrmSynchAddIn
 Module modGlobals
   'global variables
-  Public gobjOlApp As Outlook.Application
-  Public gobjOlSession As Outlook.NameSpace
+  Public gobjOlApp As Object
+  Public gobjOlSession As Object
   ''' <summary>
   ''' Stays empty until a name is saved; frmLogin treats empty as no previous account and skips the
   ''' change warning.
@@ -13,7 +13,7 @@ Module modGlobals
   Public gstrPassword As String = ""
   Public gblnLoginAuto As Boolean = True
   Public gstrProgID As String
-  Public gclsBase As OutAddIn
+  Public gclsBase As Object
   ''' <summary>
   ''' Bounds are inclusive, so each of these arrays holds 16 bytes.
   ''' </summary>

@@ -7,7 +7,6 @@ using System.Runtime.InteropServices;
 using System.Text;
 using System.Threading;
 using System.Windows.Forms;
-using CrmSynchAddIn.Core.ActiveSyncTool;
 using CrmSynchAddIn.Enums;
 using CrmSynchAddIn.Forms;
 using Microsoft.Office.Interop.Outlook;
@@ -19,7 +18,6 @@ using System.Net.Mail;
 using Exception = System.Exception;
 using Version = System.Version;
 using System.Xml;
-using CrmSynchAddIn.Core.CrmConnector;
 using System.Linq;
 using System.Security.Principal;
 
@@ -30,6 +28,37 @@ namespace CrmSynchAddIn.Utilities
     {
 
         private const string Class = "Utils.";
+
+        /// <summary>
+        /// Property types ORed with named-property ids and passed to GetRowValue.
+        /// </summary>
+        public static class PT_TYPELIST
+        {
+            public const int PT_LONG = 0x0003;
+            public const int PT_SYSTIME = 0x0040;
+            public const int PT_TSTRING = 0x001E;
+        }
+
+        // Columns of the contacts MAPITable (OutContact.GetMapiTable)
+        public const int PR_ENTRYID = Globals.PR_ENTRY_ID;
+        public const int PR_DISPLAY_NAME_PREFIX = Globals.PR_DISPLAY_NAME_PREFIX;
+        public const int PR_GIVEN_NAME = Globals.PR_GIVEN_NAME;
+        public const int PR_SURNAME = Globals.PR_SURNAME;
+        public const int PR_BUSINESS_TELEPHONE_NUMBER = Globals.PR_OFFICE_TELEPHONE_NUMBER;
+        public const int PR_HOME_TELEPHONE_NUMBER = Globals.PR_HOME_TELEPHONE_NUMBER;
+        public const int PR_MOBILE_TELEPHONE_NUMBER = Globals.PR_CELLULAR_TELEPHONE_NUMBER;
+        public const int PR_BUSINESS_FAX_NUMBER = Globals.PR_BUSINESS_FAX_NUMBER;
+        public const int PR_COMPANY_NAME = Globals.PR_COMPANY_NAME;
+        public const int PR_BODY = Globals.PR_BODY;
+        public const int PR_LAST_MODIFICATION_TIME = Globals.PR_LAST_MODIFICATION_TIME;
+        public const int PR_SENSITIVITY = Globals.PR_SENSITIVITY;
+        public const int PR_SUBJECT = Globals.PR_SUBJECT;
+        public const int PR_MESSAGE_CLASS = Globals.PR_MESSAGE_class;
+
+        // DASL names of the CRM named properties on a contact
+        public const string CrmContactIdFreeMapiProp = "http://schemas.microsoft.com/mapi/string/{00020329-0000-0000-C000-000000000046}/CRMTools.ContactID";
+        public const string CrmLastSyncDateMapiProp = "http://schemas.microsoft.com/mapi/string/{00020329-0000-0000-C000-000000000046}/CRMTools.LastSynchDate";
+        public const string CrmLastModifiedMapiProp = "http://schemas.microsoft.com/mapi/string/{00020329-0000-0000-C000-000000000046}/CRMTools.LastModified";
 
         /// <summary>
         /// Gets and formats info about Outlook
@@ -170,8 +199,10 @@ namespace CrmSynchAddIn.Utilities
             {
 
                 case (int)PropTagType.PT_UNICODE:
+                case (int)PropTagType.PT_STRING8:
                     return (rowValue is string ? Convert.ToString(rowValue).Trim() : "");
                 case (int)PropTagType.PT_I2:
+                case (int)PropTagType.PT_LONG:
                     var i2 = rowValue is Int16 ? Convert.ToInt16(rowValue) : rowValue is Int32 ? Convert.ToInt32(rowValue) : 0;
                     return i2 == 0x8004010F ? 0 : i2;
                 case (int)PropTagType.PT_I8:
@@ -187,6 +218,7 @@ namespace CrmSynchAddIn.Utilities
                     }
                     return DateTime.MinValue;
                 case (int)PropTagType.PT_ERROR:
+                case (int)PropTagType.PT_BINARY:
                     return rowValue is object[] ? ArrayToString(rowValue) : "";
                 case (int)PropTagType.PT_BOOLEAN:
                     return rowValue is bool && Convert.ToBoolean(rowValue);
@@ -269,7 +301,7 @@ namespace CrmSynchAddIn.Utilities
 
         internal static void DisposeObject(object obj)
         {
-            if (obj != null)
+            if (obj != null && Marshal.IsComObject(obj))
                 Marshal.FinalReleaseComObject(obj);
         }
 
@@ -281,6 +313,15 @@ namespace CrmSynchAddIn.Utilities
         public static void ShowAlert(string prompt, MessageBoxIcon icon)
         {
             System.Windows.Forms.MessageBox.Show(prompt, Properties.Resources.app_name, MessageBoxButtons.OK, icon);
+        }
+
+        /// <summary>
+        /// Shorthand MessageBox alert with the exclamation icon
+        /// </summary>
+        /// <param name="prompt"></param>
+        public static void ShowAlert(string prompt)
+        {
+            ShowAlert(prompt, MessageBoxIcon.Exclamation);
         }
 
         /// <summary>

@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 
 Namespace CrmSynchAddIn
-Public Class frmConfig
+Public Class ConfigForm
 
     Friend ChangeAcct As Boolean = False
 

@@ -1,5 +1,5 @@
 Namespace CrmSynchAddIn
-Public Class frmAbout
+Public Class AboutForm
     Inherits System.Windows.Forms.Form
 
 #Region " Windows Form Designer generated code "

@@ -1,6 +1,6 @@
 Namespace CrmSynchAddIn
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
-Partial Class frmConfig
+Partial Class ConfigForm
     Inherits System.Windows.Forms.Form
 
     'Form overrides dispose to clean up the component list.
@@ -37,7 +37,7 @@ Partial Class frmConfig
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
-        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(frmConfig))
+        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(ConfigForm))
         Me.btnOK = New System.Windows.Forms.Button
         Me.btnCancel = New System.Windows.Forms.Button
         Me.grpSynch = New System.Windows.Forms.GroupBox
@@ -144,7 +144,7 @@ Partial Class frmConfig
         'cboInterval
         '
         Me.cboInterval.Enabled = False
-        Me.cboInterval.Items.AddRange(New Object() {"hour", "day", "week", "month"})
+        Me.cboInterval.Items.AddRange(New Object() {"5 mins", "15 mins", "30 mins", "hour", "day", "week", "month"})
         Me.cboInterval.Location = New System.Drawing.Point(170, 154)
         Me.cboInterval.Name = "cboInterval"
         Me.cboInterval.Size = New System.Drawing.Size(78, 21)

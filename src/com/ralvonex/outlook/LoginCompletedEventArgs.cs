@@ -1,0 +1,30 @@
+using System;
+using System.CodeDom.Compiler;
+using System.ComponentModel;
+using System.Diagnostics;
+
+namespace CrmSynchAddIn.com.ralvonex.outlook
+{
+	[GeneratedCode("System.Web.Services", "4.7.3056.0")]
+	[DebuggerStepThrough]
+	[DesignerCategory("code")]
+	public class LoginCompletedEventArgs : AsyncCompletedEventArgs
+	{
+		private object[] results;
+
+		internal LoginCompletedEventArgs(object[] results, Exception exception, bool cancelled, object userState)
+			: base(exception, cancelled, userState)
+		{
+			this.results = results;
+		}
+
+		public bool Result
+		{
+			get
+			{
+				RaiseExceptionIfNecessary();
+				return (bool)results[0];
+			}
+		}
+	}
+}
