@@ -75,7 +75,7 @@ namespace CrmSynchAddIn
         /// Delete-queue XML read from the profile message, emptied after a completed merge.
         /// </summary>
         private string _profileQ = "";
-        private List<ExplorerWrapper> ExplorerWrappers { get; set; }
+        internal List<ExplorerWrapper> ExplorerWrappers { get; private set; }
 
         /// <summary>
         /// creates a new Outlook add in

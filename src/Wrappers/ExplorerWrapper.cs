@@ -88,6 +88,7 @@ namespace CrmSynchAddIn.Wrappers
             ((ExplorerEvents_10_Event)_explorer).Close -= ExplorerClose;
             Utils.DisposeObject(_explorer);
             _explorer = null;
+            Globals.Connect.ExplorerWrappers.Remove(this);
         }
     }
 }

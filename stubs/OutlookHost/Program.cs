@@ -265,8 +265,11 @@ namespace OutlookHost
         {
             var item = Selected;
             if (item == null) return;
-            Program.Print("deleted " + Prop(item, "Subject"));
-            Program.Run("Delete", () => item.GetType().GetMethod("Delete", Type.EmptyTypes).Invoke(item, null));
+            Program.Run("Delete", () =>
+            {
+                item.GetType().GetMethod("Delete", Type.EmptyTypes).Invoke(item, null);
+                Program.Print("deleted " + Prop(item, "Subject"));
+            });
             LoadItems();
         }
 

@@ -36,6 +36,11 @@ namespace CrmSynchAddIn.Tests
             // The add-in's logs go under %AppData%, read once by the Logger.
             Directory.CreateDirectory(WorkDir);
             Environment.SetEnvironmentVariable("AppData", WorkDir);
+            // Mono's settings provider reads the runner's .exe.config, not this assembly's
+            // App.config, so its values are set here too.
+            var settings = System.Configuration.ConfigurationManager.GetSection("applicationSettings/CrmSynchAddIn.Properties.Settings") as System.Configuration.ClientSettingsSection;
+            foreach (System.Configuration.SettingElement setting in settings.Settings)
+                Properties.Settings.Default[setting.Name] = Convert.ChangeType(setting.Value.ValueXml.InnerText, Properties.Settings.Default.Properties[setting.Name].PropertyType);
             var ready = new ManualResetEvent(false);
             var thread = new Thread(() =>
             {
