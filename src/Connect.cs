@@ -923,8 +923,13 @@ namespace CrmSynchAddIn
                                         cboContactSync = { SelectedIndex = Globals.CreateContacts ? 1 : 0 },
                                         chkRecur = { Checked = Globals.SyncRecurring }
                                     };
+                // The form and its login dialog work on the VB globals.
+                modGlobals.gstrUserName = Globals.UserName;
+                modGlobals.gstrPassword = Globals.Password;
                 if (frmConfig.ShowDialog() != DialogResult.OK)
                     return;
+                Globals.UserName = modGlobals.gstrUserName;
+                Globals.Password = modGlobals.gstrPassword;
 
                 // The old and new auto-sync states are compared before Globals.AutoSync is
                 // overwritten, so this must stay ahead of the assignment. It needs _timerMain to
@@ -1111,7 +1116,7 @@ namespace CrmSynchAddIn
                 var startInfo = new ProcessStartInfo
                                     {
                                         Arguments = _logger.HistoryLogPath,
-                                        FileName = "notepad.exe ",
+                                        FileName = "notepad.exe",
                                         WindowStyle = ProcessWindowStyle.Normal
                                     };
                 Process.Start(startInfo);
@@ -1225,6 +1230,7 @@ namespace CrmSynchAddIn
             }
 
             SyncInProgress = true;
+            UserCancelled = false;
             _logger.Action("", true);
 
             if (!CheckLogin())
@@ -2327,8 +2333,8 @@ namespace CrmSynchAddIn
         /// </summary>
         private void AddToDeleteCache(int id, string messageType)
         {
-            // Adds an entry to the queue file, keyed by ID; a second delete of the same ID is
-            // ignored. A missing file starts a new document with a msgs root. Id 0 is never
+            // Adds an entry to the queue file, keyed by ID and type; a second delete of the same
+            // item is ignored. A missing file starts a new document with a msgs root. Id 0 is never
             // queued.
             try
             {
@@ -2352,7 +2358,7 @@ namespace CrmSynchAddIn
                     xmlProfile.AppendChild(xmlRoot);
                 }
 
-                var xmlMsg = (XmlElement)xmlRoot.SelectSingleNode("//msg[@ID='" + id + "']");
+                var xmlMsg = (XmlElement)xmlRoot.SelectSingleNode("//msg[@ID='" + id + "' and @Type='" + messageType + "']");
                 if (xmlMsg != null)
                     return;
 

@@ -3,8 +3,8 @@ Imports Microsoft.Office.Interop
 Namespace CrmSynchAddIn
 Module modGlobals
   'global variables
-  Public gobjOlApp As Object
-  Public gobjOlSession As Object
+  Public gobjOlApp As Outlook.Application
+  Public gobjOlSession As Outlook.NameSpace
   ''' <summary>
   ''' Stays empty until a name is saved; frmLogin treats empty as no previous account and skips the
   ''' change warning.

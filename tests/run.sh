@@ -30,13 +30,17 @@ fi
 
 out=$(mktemp -d)
 trap 'rm -rf "$out"' EXIT
-# Forms share one display and the module globals: nothing runs in parallel. A hang ends as a failure.
-timeout 3000 xvfb-run -a mono "$runner" "${dlls[@]}" -parallel none -noshadow -nocolor -xml "$out/results.xml"
-status=$?
+# One runner process per assembly: the add-in's tests keep a UI thread and the CRM replacement for
+# their whole run. Forms share one display and the globals: nothing runs in parallel. A hang ends
+# as a failure.
+status=0
+for dll in "${dlls[@]}"; do
+  timeout 1500 xvfb-run -a mono "$runner" "$dll" -parallel none -noshadow -nocolor -xml "$out/$(basename "$dll").xml" || status=1
+done
 
 # Totals from the <assembly ... passed= failed= errors=> elements of the runner's XML.
 sum() {
-  grep -o '<assembly [^>]*>' "$out/results.xml" 2>/dev/null | grep -o " $1=\"[0-9]*\"" | tr -dc '0-9\n' |
+  cat "$out"/*.xml 2>/dev/null | grep -o '<assembly [^>]*>' 2>/dev/null | grep -o " $1=\"[0-9]*\"" | tr -dc '0-9\n' |
     awk '{ s += $1 } END { print s + 0 }'
 }
 passed=$(sum passed)

@@ -48,5 +48,14 @@ namespace CrmSynchAddIn.Properties {
                 return ((string)(this["EndpointURL"]));
             }
         }
+        
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("http://www.updates.example/Marketing_Collateral/CRM-Sync/AutoUpdate.xml")]
+        public string UpdateURL {
+            get {
+                return ((string)(this["UpdateURL"]));
+            }
+        }
     }
 }

@@ -417,7 +417,7 @@ namespace CrmSynchAddIn.Utilities
         {
             var doc = new XmlDocument();
             doc.XmlResolver = null;
-            doc.Load("http://www.updates.example/Marketing_Collateral/CRM-Sync/AutoUpdate.xml");
+            doc.Load(Properties.Settings.Default.UpdateURL);
             if (string.IsNullOrEmpty(doc.OuterXml)) return false;
 
             var currentVersion = doc.SelectSingleNode("//currentVersion");
@@ -448,7 +448,8 @@ namespace CrmSynchAddIn.Utilities
                     url = link.AbsoluteUri;
                 }
             }
-            ThreadPool.QueueUserWorkItem(state => Process.Start(url));
+            // Mono's shell execute does not hand a URL to the browser, so there xdg-open is started with it.
+            ThreadPool.QueueUserWorkItem(state => Process.Start(Environment.OSVersion.Platform == PlatformID.Unix ? new ProcessStartInfo("xdg-open", url) : new ProcessStartInfo(url)));
 
             return true;
         }

@@ -124,6 +124,8 @@ namespace OutlookHost
             _list.Columns.Add("MessageClass", 160);
             _list.Columns.Add("EntryID", 420);
             _list.DoubleClick += (s, e) => OpenSelected();
+            // A mail the add-in displays (MailItem.Display) opens in an inspector, as in Outlook.
+            _app.ItemDisplayed += item => BeginInvoke((Action)(() => new InspectorForm(this, (Outlook.MailItem)item).Show(this)));
             _folders.Items.AddRange(FolderNames);
             _folders.SelectedIndexChanged += (s, e) => LoadItems();
             var bar = new ToolStrip { GripStyle = ToolStripGripStyle.Hidden, Dock = DockStyle.Top };

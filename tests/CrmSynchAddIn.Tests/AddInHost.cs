@@ -28,6 +28,7 @@ namespace CrmSynchAddIn.Tests
     internal sealed class AddInHost : IDisposable
     {
         public static readonly string WorkDir = Path.Combine(Path.GetTempPath(), "crmsynch-tests-" + Guid.NewGuid().ToString("N"));
+        public static readonly string StandInLog = Path.Combine(WorkDir, "standins.log");
         private static Control _ui;
 
         [System.Runtime.CompilerServices.ModuleInitializer]
@@ -36,6 +37,13 @@ namespace CrmSynchAddIn.Tests
             // The add-in's logs go under %AppData%, read once by the Logger.
             Directory.CreateDirectory(WorkDir);
             Environment.SetEnvironmentVariable("AppData", WorkDir);
+            // The programs the add-in starts (notepad.exe, msiexec.exe, xdg-open) are the stand-ins
+            // in stubs/bin; they write what they were asked to open to StandInLog.
+            var dir = new DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory);
+            while (!Directory.Exists(Path.Combine(dir.FullName, "stubs", "bin")))
+                dir = dir.Parent;
+            Environment.SetEnvironmentVariable("PATH", Path.Combine(dir.FullName, "stubs", "bin") + ":" + Environment.GetEnvironmentVariable("PATH"));
+            Environment.SetEnvironmentVariable("CRM_STANDIN_LOG", StandInLog);
             // Mono's settings provider reads the runner's .exe.config, not this assembly's
             // App.config, so its values are set here too.
             var settings = System.Configuration.ConfigurationManager.GetSection("applicationSettings/CrmSynchAddIn.Properties.Settings") as System.Configuration.ClientSettingsSection;
