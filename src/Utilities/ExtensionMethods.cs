@@ -523,7 +523,7 @@ namespace CrmSynchAddIn.Utilities
             }
             catch (Exception ex)
             {
-                Logger.GetInstance().Error("exception for {0}: {1}", @event.EventName, ex);
+                Logger.GetInstance().Error("LoadRecurrence", "exception for {0}: {1}", @event.EventName, ex);
             }
             finally
             {
@@ -597,7 +597,7 @@ namespace CrmSynchAddIn.Utilities
             }
             catch (Exception ex)
             {
-                Logger.GetInstance().Error("exception for {0}: {1}", @event.EventName, ex);
+                Logger.GetInstance().Error("LoadRecurrence", "exception for {0}: {1}", @event.EventName, ex);
             }
             finally
             {
