@@ -20,6 +20,15 @@ namespace System.Runtime.CompilerServices
 
 namespace CrmSynchAddIn.Tests
 {
+    /// <summary>A ribbon control as the host hands it to the add-in's callbacks.</summary>
+    internal sealed class RibbonControl : Microsoft.Office.Core.IRibbonControl
+    {
+        public RibbonControl(string id, object context = null) { Id = id; Context = context; }
+        public string Id { get; private set; }
+        public object Context { get; private set; }
+        public string Tag { get { return ""; } }
+    }
+
     /// <summary>
     /// Drives the add-in as the Outlook stand-in does: one UI thread with a message loop for the
     /// whole run (the add-in keeps the synchronization context it captures first), a copy of a

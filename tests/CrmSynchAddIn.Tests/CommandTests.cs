@@ -25,17 +25,9 @@ namespace CrmSynchAddIn.Tests
         private const string ContactIdProp = "http://schemas.microsoft.com/mapi/string/{00020329-0000-0000-C000-000000000046}/CRMTools.ContactID";
         private const string CallBackIdProp = "http://schemas.microsoft.com/mapi/string/{00020329-0000-0000-C000-000000000046}/CRMTools.CallBackID";
 
-        private sealed class Control : IRibbonControl
-        {
-            public Control(string id, object context = null) { Id = id; Context = context; }
-            public string Id { get; private set; }
-            public object Context { get; private set; }
-            public string Tag { get { return ""; } }
-        }
-
         private static void Click(AddInHost host, string id, object context = null)
         {
-            AddInHost.OnUi(() => host.Connect.ButtonClick(new Control(id, context)));
+            AddInHost.OnUi(() => host.Connect.ButtonClick(new RibbonControl(id, context)));
         }
 
         private static T Find<T>(Form form, string name) where T : System.Windows.Forms.Control

@@ -8,14 +8,6 @@ namespace CrmSynchAddIn.Tests
 {
     public class StartupTests
     {
-        private sealed class Control : IRibbonControl
-        {
-            public Control(string id) { Id = id; }
-            public string Id { get; private set; }
-            public object Context { get { return null; } }
-            public string Tag { get { return ""; } }
-        }
-
         [Fact]
         public void StartupInitializesAndCreatesTheProfileMessage()
         {
@@ -39,14 +31,14 @@ namespace CrmSynchAddIn.Tests
                 foreach (var button in buttons)
                 {
                     Assert.Equal("ButtonClick", (string)button.Attribute("onAction"));
-                    Assert.False(string.IsNullOrEmpty(host.Connect.GetLabel(new Control((string)button.Attribute("id")))));
-                    Assert.True(host.Connect.GetEnabled(new Control((string)button.Attribute("id"))));
+                    Assert.False(string.IsNullOrEmpty(host.Connect.GetLabel(new RibbonControl((string)button.Attribute("id")))));
+                    Assert.True(host.Connect.GetEnabled(new RibbonControl((string)button.Attribute("id"))));
                 }
 
-                Assert.False(host.Connect.GetVisible(new Control("CRMtoolGroup")));
+                Assert.False(host.Connect.GetVisible(new RibbonControl("CRMtoolGroup")));
                 Globals.UserName = "alice";
                 Globals.Password = "secret";
-                Assert.True(host.Connect.GetVisible(new Control("CRMtoolGroup")));
+                Assert.True(host.Connect.GetVisible(new RibbonControl("CRMtoolGroup")));
             }
         }
 

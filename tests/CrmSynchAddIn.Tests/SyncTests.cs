@@ -20,14 +20,6 @@ namespace CrmSynchAddIn.Tests
     /// </summary>
     public class SyncTests
     {
-        private sealed class Control : IRibbonControl
-        {
-            public Control(string id) { Id = id; }
-            public string Id { get; private set; }
-            public object Context { get { return null; } }
-            public string Tag { get { return ""; } }
-        }
-
         internal static string HistoryPath { get { return Path.Combine(Logger.LogPath, "CrmSynchHistory.log"); } }
 
         /// <summary>The history log, read while the add-in may be writing to it.</summary>
@@ -74,7 +66,7 @@ namespace CrmSynchAddIn.Tests
 
         internal static string ClickSynch(AddInHost host)
         {
-            return Sync(() => AddInHost.OnUi(() => host.Connect.ButtonClick(new Control("Synch"))));
+            return Sync(() => AddInHost.OnUi(() => host.Connect.ButtonClick(new RibbonControl("Synch"))));
         }
 
         internal static string TimerTick(AddInHost host)
