@@ -8,11 +8,10 @@ Public Class ConfigForm
     Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click
 
         If chkContacts.Checked = False And chkCalendar.Checked = False Then
-            ' btnOK closes the form with OK by default; answering No sets DialogResult to None so
-            ' the dialog stays open.
+            ' Yes closes the form with OK; No leaves the dialog open.
             If MsgBox("No folder is enabled for synchronizing. " & _
                         "Is that OK?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, _
-                        My.Resources.app_name) = MsgBoxResult.No Then Me.DialogResult = DialogResult.None
+                        My.Resources.app_name) = MsgBoxResult.Yes Then Me.DialogResult = DialogResult.OK
             ' With no folder enabled, the credentials check below is skipped.
             Exit Sub
         End If
@@ -31,11 +30,12 @@ Public Class ConfigForm
                     ChangeAcct = frm.ChangeAcct
                     gstrUserName = frm.txtUserName.Text
                     gstrPassword = frm.txtPassword.Text
-                    Me.DialogResult = DialogResult.OK
                 End If
                 frm = Nothing
             End If
         End If
+        ' The form closes with OK whether or not a login was entered.
+        Me.DialogResult = DialogResult.OK
 
     End Sub
 

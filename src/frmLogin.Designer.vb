@@ -68,7 +68,6 @@ Partial Public Class frmLogin
         '
         'btnOK
         '
-        Me.btnOK.DialogResult = System.Windows.Forms.DialogResult.OK
         Me.btnOK.Location = New System.Drawing.Point(65, 88)
         Me.btnOK.Name = "btnOK"
         Me.btnOK.TabIndex = 4

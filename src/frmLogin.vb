@@ -19,18 +19,18 @@ Public Class frmLogin
   Friend PromptOnChange As Boolean = True
 
   ''' <summary>
-  ''' Setting DialogResult to None keeps the dialog open; btnOK carries DialogResult OK, so without
-  ''' this a failed check would still close the form as OK.
+  ''' btnOK carries no DialogResult: the dialog closes with OK only when the checks pass, and a failed
+  ''' check leaves it open.
   ''' </summary>
   Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click
     If Len(txtUserName.Text) = 0 Then
       MsgBox("Please enter your user name!", MsgBoxStyle.Exclamation, My.Resources.app_name)
       txtUserName.Focus()
-      Me.DialogResult = Windows.Forms.DialogResult.None
+      Exit Sub
     ElseIf Len(txtPassword.Text) = 0 Then
       MsgBox("Please enter your password!", MsgBoxStyle.Exclamation, My.Resources.app_name)
       txtPassword.Focus()
-      Me.DialogResult = Windows.Forms.DialogResult.None
+      Exit Sub
     ElseIf Not txtUserName.Text = gstrUserName AndAlso Len(gstrUserName) > 0 AndAlso PromptOnChange Then
       Dim strMsg As String
       strMsg = "You have entered a different User Name." & vbCr & _
@@ -38,12 +38,13 @@ Public Class frmLogin
           "Is it OK to continue?"
       'warn them that synch must be reinitialized for the new account
       If MsgBox(strMsg, MsgBoxStyle.OkCancel Or MsgBoxStyle.Question, My.Resources.app_name) = MsgBoxResult.Cancel Then
-        Me.DialogResult = Windows.Forms.DialogResult.None
+        Exit Sub
       Else
         ' Only this path sets ChangeAcct; nothing in this form resets it.
         ChangeAcct = True
       End If
     End If
+    Me.DialogResult = Windows.Forms.DialogResult.OK
   End Sub
 
   Private Sub frmLogin_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load

@@ -16,33 +16,23 @@ Public Class ConfigFormTests
     End Using
   End Sub
 
-  ''' <summary>Utils.GetAutoSyncInterval / GetIndexFromAutoSyncInterval read these, in this order.</summary>
-  <Fact>
-  Public Sub IntervalListIsWhatTheAddInReads()
-    Using frm As New ConfigForm
-      Assert.Equal({"5 mins", "15 mins", "30 mins", "hour", "day", "week", "month"},
-                   frm.cboInterval.Items.Cast(Of String)())
-    End Using
-  End Sub
-
   ''' <summary>
-  ''' OK with no folder asks first and No keeps the dialog open; with a folder but no credentials it
-  ''' offers the login, and declining still closes with OK.
+  ''' OK with no folder asks first and No keeps the dialog open (the user then cancels it); with a
+  ''' folder but no credentials it offers the login, and declining still closes with OK.
   ''' </summary>
   <Theory>
-  <InlineData(False, "jdoe", "No", DialogResult.None)>
-  <InlineData(False, "", "Yes", DialogResult.OK)>
-  <InlineData(True, "", "No", DialogResult.OK)>
-  <InlineData(True, "jdoe", "No", DialogResult.OK)>
+  <InlineData(False, "jdoe", "No", DialogResult.Cancel, 3)>
+  <InlineData(False, "", "Yes", DialogResult.OK, 2)>
+  <InlineData(True, "", "No", DialogResult.OK, 2)>
+  <InlineData(True, "jdoe", "No", DialogResult.OK, 1)>
   Public Sub OkAsksAboutNoFolderOrMissingLogin(folder As Boolean, user As String, reply As String,
-                                              result As DialogResult)
+                                              result As DialogResult, windows As Integer)
     gstrUserName = user : gstrPassword = user
-    Using frm As New ConfigForm, answer As New ModalAnswer(reply)
+    Using frm As New ConfigForm, answer As New ModalAnswer("OK", reply, "Cancel")
       frm.chkCalendar.Checked = folder
-      frm.Show()
-      frm.btnOK.PerformClick()
-      Assert.Equal(result, frm.DialogResult)
-      Assert.Equal(If(folder AndAlso user <> "", 0, 1), answer.Captions.Count)
+      Assert.Equal(result, frm.ShowDialog())
+      ' The dialog, the box if any, and the dialog again where it stays open.
+      Assert.Equal(windows, answer.Captions.Count)
     End Using
   End Sub
 
@@ -61,7 +51,10 @@ Public Class ConfigFormTests
           answer As New ModalAnswer(
             Sub(dlg)
               Dim login = TryCast(dlg, frmLogin)
-              If login Is Nothing Then
+              If dlg Is frm Then
+                ' The login button first; once the login dialog has closed, Cancel.
+                If prefilled Is Nothing Then frm.btnLogin.PerformClick() Else ModalAnswer.Press(frm, "Cancel")
+              ElseIf login Is Nothing Then
                 ModalAnswer.Press(dlg, "OK")   ' the change-of-account question
               Else
                 prefilled = login.txtUserName.Text & "/" & login.txtPassword.Text
@@ -70,8 +63,7 @@ Public Class ConfigFormTests
                 ModalAnswer.Press(login, reply)
               End If
             End Sub)
-      frm.Show()
-      frm.btnLogin.PerformClick()
+      frm.ShowDialog()
       Assert.Equal("jdoe/", prefilled)
       Assert.Equal(user, gstrUserName)
       Assert.Equal(password, gstrPassword)

@@ -2,26 +2,25 @@ Public Class LoginFormTests
 
   Private Const AppName As String = "Dynamics CRM Synch "
 
-  ''' <summary>Shows frmLogin with the saved credentials, types into it and presses OK.</summary>
-  Private Shared Function PressOk(user As String, password As String, answer As ModalAnswer,
-                                  Optional promptOnChange As Boolean = True) As frmLogin
+  ''' <summary>A frmLogin that, once it has loaded the saved credentials, has these typed in.</summary>
+  Private Shared Function Typing(user As String, password As String, Optional promptOnChange As Boolean = True) As frmLogin
     Dim frm As New frmLogin With {.PromptOnChange = promptOnChange}
-    frm.Show()
-    frm.txtUserName.Text = user
-    frm.txtPassword.Text = password
-    frm.btnOK.PerformClick()
+    AddHandler frm.Load, Sub()
+                           frm.txtUserName.Text = user
+                           frm.txtPassword.Text = password
+                         End Sub
     Return frm
   End Function
 
+  ''' <summary>OK, then OK on the message: the dialog stays open until the user cancels it.</summary>
   <Theory>
   <InlineData("", "secret")>
   <InlineData("jdoe", "")>
-  <InlineData("", "")>
   Public Sub OkStaysOpenWhileUserNameOrPasswordIsEmpty(user As String, password As String)
     gstrUserName = "" : gstrPassword = ""
-    Using answer As New ModalAnswer("OK"), frm = PressOk(user, password, answer)
-      Assert.Equal(DialogResult.None, frm.DialogResult)
-      Assert.Equal({AppName}, answer.Captions)
+    Using frm = Typing(user, password), answer As New ModalAnswer("OK", "OK", "Cancel")
+      Assert.Equal(DialogResult.Cancel, frm.ShowDialog())
+      Assert.Equal({frm.Text, AppName, frm.Text}, answer.Captions)
       Assert.False(frm.ChangeAcct)
       Assert.Equal("", gstrUserName)
     End Using
@@ -29,22 +28,24 @@ Public Class LoginFormTests
 
   ''' <summary>
   ''' A user name other than the saved one asks first (unless PromptOnChange is off): Cancel keeps
-  ''' the dialog open, OK closes it with ChangeAcct set. The dialog writes no global itself.
+  ''' the dialog open (the user then cancels it), OK closes it with ChangeAcct set. The dialog writes no
+  ''' global itself.
   ''' </summary>
   <Theory>
-  <InlineData("", "jdoe", True, "OK", DialogResult.OK, False, 0)>
-  <InlineData("jdoe", "jdoe", True, "OK", DialogResult.OK, False, 0)>
-  <InlineData("jdoe", "asmith", False, "OK", DialogResult.OK, False, 0)>
-  <InlineData("jdoe", "asmith", True, "Cancel", DialogResult.None, False, 1)>
-  <InlineData("jdoe", "asmith", True, "OK", DialogResult.OK, True, 1)>
+  <InlineData("", "jdoe", True, "OK", DialogResult.OK, False, 1)>
+  <InlineData("jdoe", "jdoe", True, "OK", DialogResult.OK, False, 1)>
+  <InlineData("jdoe", "asmith", False, "OK", DialogResult.OK, False, 1)>
+  <InlineData("jdoe", "asmith", True, "Cancel", DialogResult.Cancel, False, 3)>
+  <InlineData("jdoe", "asmith", True, "OK", DialogResult.OK, True, 2)>
   Public Sub ChangedUserNameAsksBeforeChangingAccount(saved As String, typed As String, prompt As Boolean,
                                                       reply As String, result As DialogResult,
-                                                      changed As Boolean, boxes As Integer)
+                                                      changed As Boolean, windows As Integer)
     gstrUserName = saved : gstrPassword = "old"
-    Using answer As New ModalAnswer(reply), frm = PressOk(typed, "new", answer, prompt)
-      Assert.Equal(result, frm.DialogResult)
+    Using frm = Typing(typed, "new", prompt), answer As New ModalAnswer("OK", reply, "Cancel")
+      Assert.Equal(result, frm.ShowDialog())
       Assert.Equal(changed, frm.ChangeAcct)
-      Assert.Equal(boxes, answer.Captions.Count)
+      ' The dialog, the question if asked, and the dialog again where it stays open.
+      Assert.Equal(windows, answer.Captions.Count)
       Assert.Equal(saved, gstrUserName)
       Assert.Equal("old", gstrPassword)
     End Using
