@@ -1,6 +1,7 @@
 // Stands in for the MAPI message store (the mailbox behind Outlook and Redemption): folders, items,
 // hidden (associated) items, MAPI properties by tag, the named-property map, recurrence, recipients,
-// attachments and the COM add-in list, kept in one XML file (format: /tmp/team/readme-office.md).
+// attachments and the COM add-in list, kept in one XML file (format: README.md, section
+// "The mailbox file (stubs/Office)").
 using System;
 using System.Collections.Generic;
 using System.Globalization;
