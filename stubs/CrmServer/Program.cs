@@ -136,10 +136,6 @@ namespace CrmServer
                     case "SaveAttachment":
                         result = SaveAttachment(Arg<string>(op, "fileName"), Arg<string>(op, "recordId"), Arg<byte[]>(op, "bytesSoFar"), Arg<int>(op, "offset"));
                         break;
-                    case "ListCompanies":
-                        result = LoadAll<Contact>("contacts").Select(c => c.Company).Where(n => !string.IsNullOrEmpty(n))
-                            .Distinct().OrderBy(n => n).Select((n, i) => new Company { ID = i + 1, Name = n }).ToArray();
-                        break;
                     default:
                         throw new Fault("Client", "Unknown operation " + opName);
                 }

@@ -57,30 +57,7 @@ namespace Microsoft.Office.Core
             _bars.Add(new CommandBar("Standard"));
         }
 
-        public int Count { get { return _bars.Count; } }
         public CommandBar ActiveMenuBar { get { return _bars[0]; } }
-
-        /// <summary>By name or 1-based index.</summary>
-        public CommandBar this[object Index]
-        {
-            get
-            {
-                var name = Index as string;
-                var bar = name != null ? _bars.FirstOrDefault(b => string.Equals(b.Name, name, StringComparison.OrdinalIgnoreCase))
-                                       : ItemAt(Convert.ToInt32(Index));
-                if (bar == null) throw new ArgumentException("Value does not fall within the expected range.");
-                return bar;
-            }
-        }
-
-        private CommandBar ItemAt(int i) { return i >= 1 && i <= _bars.Count ? _bars[i - 1] : null; }
-
-        public CommandBar Add([Optional] object Name, [Optional] object Position, [Optional] object MenuBar, [Optional] object Temporary)
-        {
-            var bar = new CommandBar(Name as string ?? "Custom " + (_bars.Count + 1));
-            _bars.Add(bar);
-            return bar;
-        }
 
         public IEnumerator GetEnumerator() { return _bars.ToArray().GetEnumerator(); }
     }
@@ -93,7 +70,7 @@ namespace Microsoft.Office.Core
         {
             Name = name;
             Visible = true;
-            _controls = new CommandBarControls(this);
+            _controls = new CommandBarControls();
         }
 
         public string Name { get; set; }
@@ -103,29 +80,8 @@ namespace Microsoft.Office.Core
 
     public class CommandBarControls : IEnumerable
     {
-        private readonly CommandBar _bar;
         private readonly List<CommandBarControl> _list = new List<CommandBarControl>();
-        internal CommandBarControls(CommandBar bar) { _bar = bar; }
-
-        public int Count { get { return _list.Count; } }
-
-        /// <summary>By 1-based index or caption.</summary>
-        public CommandBarControl this[object Index]
-        {
-            get
-            {
-                var caption = Index as string;
-                CommandBarControl c;
-                if (caption != null) c = _list.FirstOrDefault(x => string.Equals(x.Caption, caption, StringComparison.OrdinalIgnoreCase));
-                else
-                {
-                    int i = Convert.ToInt32(Index);
-                    c = i >= 1 && i <= _list.Count ? _list[i - 1] : null;
-                }
-                if (c == null) throw new ArgumentException("Value does not fall within the expected range.");
-                return c;
-            }
-        }
+        internal CommandBarControls() { }
 
         /// <summary>Adds a CommandBarButton (Type msoControlButton or missing) or a CommandBarPopup
         /// (msoControlPopup), before the 1-based position Before when given.</summary>
@@ -139,24 +95,17 @@ namespace Microsoft.Office.Core
                 case MsoControlType.msoControlPopup: c = new CommandBarPopup(); break;
                 default: throw new NotSupportedException("stand-in: only buttons and popups are supported");
             }
-            c.Owner = this;
-            c.ParentBar = _bar;
             int before = Before == null || Before == System.Type.Missing ? 0 : Convert.ToInt32(Before);
             if (before >= 1 && before <= _list.Count) _list.Insert(before - 1, c);
             else _list.Add(c);
             return c;
         }
 
-        internal void Remove(CommandBarControl c) { _list.Remove(c); }
-
         public IEnumerator GetEnumerator() { return _list.ToArray().GetEnumerator(); }
     }
 
     public class CommandBarControl
     {
-        internal CommandBarControls Owner;
-        internal CommandBar ParentBar;
-
         internal CommandBarControl()
         {
             Caption = "";
@@ -172,16 +121,6 @@ namespace Microsoft.Office.Core
         public bool Visible { get; set; }
         public bool Enabled { get; set; }
         public bool BeginGroup { get; set; }
-
-        /// <summary>The bar the control is on.</summary>
-        public CommandBar Parent { get { return ParentBar; } }
-
-        /// <summary>Removes the control from its bar.</summary>
-        public void Delete([Optional] object Temporary)
-        {
-            if (Owner != null) Owner.Remove(this);
-            Owner = null;
-        }
     }
 
     public class CommandBarButton : CommandBarControl
@@ -189,7 +128,6 @@ namespace Microsoft.Office.Core
         internal CommandBarButton() { Style = MsoButtonStyle.msoButtonAutomatic; }
 
         public MsoButtonStyle Style { get; set; }
-        public int FaceId { get; set; }
         public event _CommandBarButtonEvents_ClickEventHandler Click;
 
         /// <summary>Raises Click(this, ref cancel), as a user's click does (the host calls it).</summary>
@@ -215,8 +153,6 @@ namespace Microsoft.Office.Core
     {
         private readonly StoreData _store;
         internal COMAddIns(StoreData store) { _store = store; }
-
-        public int Count { get { return _store.AddIns.Count; } }
 
         /// <summary>By 1-based index or ProgId.</summary>
         public COMAddIn Item(object Index)

@@ -71,16 +71,10 @@ namespace Microsoft.Office.Interop.Outlook
         olRecursYearNth = 6
     }
 
+    /// <summary>The type of RecurrencePattern.DayOfWeekMask (Sunday 1 ... Saturday 64); no caller names a value.</summary>
     [Flags]
     public enum OlDaysOfWeek
     {
-        olSunday = 1,
-        olMonday = 2,
-        olTuesday = 4,
-        olWednesday = 8,
-        olThursday = 16,
-        olFriday = 32,
-        olSaturday = 64
     }
 
     public enum OlFolderDisplayMode
@@ -213,8 +207,6 @@ namespace Microsoft.Office.Interop.Outlook
         private readonly Application _app;
         private readonly List<Explorer> _list = new List<Explorer>();
         internal Explorers(Application app) { _app = app; }
-
-        public int Count { get { lock (_list) return _list.Count; } }
 
         /// <summary>Opens a new explorer window on a folder and raises NewExplorer.</summary>
         public Explorer Add(object Folder, OlFolderDisplayMode DisplayMode = OlFolderDisplayMode.olFolderDisplayNormal)
@@ -395,17 +387,6 @@ namespace Microsoft.Office.Interop.Outlook
         public string FirstName { get { return _v.GetString(ObjProps.FirstName); } set { _v.SetString(ObjProps.FirstName, value); } }
         public string LastName { get { return _v.GetString(ObjProps.LastName); } set { _v.SetString(ObjProps.LastName, value); } }
 
-        /// <summary>PR_DISPLAY_NAME, or first and last name when it is not set.</summary>
-        public string FullName
-        {
-            get
-            {
-                var s = _v.GetString(ObjProps.FullName);
-                return s.Length > 0 ? s : (FirstName + " " + LastName).Trim();
-            }
-            set { _v.SetString(ObjProps.FullName, value); }
-        }
-
         public PropertyAccessor PropertyAccessor { get { return new PropertyAccessor(_v); } }
         public void Save() { _v.Save(); }
         public void Delete() { OutlookItems.Delete(_v); }
@@ -456,16 +437,6 @@ namespace Microsoft.Office.Interop.Outlook
         public string EntryID { get { return _v.EntryId; } }
         public string MessageClass { get { return _v.MessageClass; } set { _v.SetString(ObjProps.MessageClass, value); } }
         public string Body { get { return _v.GetString(ObjProps.Body); } set { _v.SetString(ObjProps.Body, value); } }
-
-        public string HTMLBody
-        {
-            get { return _v.GetString(ObjProps.HTMLBody); }
-            set
-            {
-                _v.SetString(ObjProps.HTMLBody, value);
-                _v.SetInt(ObjProps.EditorFormat, (int)OlBodyFormat.olFormatHTML);
-            }
-        }
 
         /// <summary>PR_MSG_EDITOR_FORMAT; without it HTML when an HTML body is stored, plain otherwise.</summary>
         public OlBodyFormat BodyFormat
@@ -545,7 +516,6 @@ namespace Microsoft.Office.Interop.Outlook
             get { return _inspector ?? (_inspector = new Inspector(this)); }
         }
 
-        public PropertyAccessor PropertyAccessor { get { return new PropertyAccessor(_v); } }
         public void Save() { _v.Save(); }
         public void Delete() { OutlookItems.Delete(_v); }
     }
@@ -584,7 +554,6 @@ namespace Microsoft.Office.Interop.Outlook
     {
         private readonly AttachmentData _a;
         internal Attachment(AttachmentData a) { _a = a; }
-        public string FileName { get { return _a.FileName; } }
     }
 
     public class Inspector

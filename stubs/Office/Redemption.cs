@@ -55,15 +55,7 @@ namespace Redemption
 
     public enum rdoExchangeConnectionMode
     {
-        olNoExchange = 0,
-        olOffline = 100,
-        olCachedOffline = 200,
-        olDisconnected = 300,
-        olCachedDisconnected = 400,
-        olCachedConnectedHeaders = 500,
-        olCachedConnectedDrizzle = 600,
-        olCachedConnectedFull = 700,
-        olOnline = 800
+        olNoExchange = 0
     }
 
     /// <summary>A session; it is usable once MAPIOBJECT is set to Outlook's Namespace.MAPIOBJECT.</summary>
@@ -269,7 +261,6 @@ namespace Redemption
 
         public Fields Fields { get { return _fields; } }
         public string EntryID { get { return View.EntryId; } }
-        public string MessageClass { get { return View.MessageClass; } }
         public string Subject { get { return View.GetString(ObjProps.Subject); } set { View.SetString(ObjProps.Subject, value); } }
         public string Body { get { return View.GetString(ObjProps.Body); } set { View.SetString(ObjProps.Body, value); } }
         public int Sensitivity { get { return View.GetInt(ObjProps.Sensitivity); } set { View.SetInt(ObjProps.Sensitivity, value); } }

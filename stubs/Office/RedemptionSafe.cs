@@ -13,27 +13,12 @@ namespace Redemption
 {
     public enum RestrictionKind
     {
-        RES_AND = 0,
-        RES_OR = 1,
-        RES_NOT = 2,
-        RES_CONTENT = 3,
-        RES_PROPERTY = 4,
-        RES_COMPAREPROPS = 5,
-        RES_BITMASK = 6,
-        RES_SIZE = 7,
-        RES_EXIST = 8,
-        RES_SUBRESTRICTION = 9
+        RES_PROPERTY = 4
     }
 
     public enum PropsRelop
     {
-        RELOP_LT = 0,
-        RELOP_LE = 1,
-        RELOP_GT = 2,
-        RELOP_GE = 3,
-        RELOP_EQ = 4,
-        RELOP_NE = 5,
-        RELOP_RE = 6
+        RELOP_EQ = 4
     }
 
     /// <summary>Creates Redemption objects (the loader that normally finds the Redemption DLL).</summary>
@@ -88,8 +73,6 @@ namespace Redemption
             _folder = folder;
             _hidden = hidden;
         }
-
-        public int Count { get { return _folder.Snapshot(_hidden).Length; } }
 
         /// <summary>By subject (the first match) or by 1-based index; null when there is none.</summary>
         public MessageItem Item(object Index)
@@ -193,8 +176,6 @@ namespace Redemption
     {
         private readonly MessageView _v;
         internal SafeRecipients(MessageView v) { _v = v; }
-
-        public int Count { get { return _v.Recipients.Count; } }
 
         /// <summary>1-based.</summary>
         public SafeRecipient Item(object Index)
@@ -394,12 +375,7 @@ namespace Redemption
             int c = MAPITable.CompareCells(cell, value);
             switch (_restriction.relop)
             {
-                case PropsRelop.RELOP_LT: return c < 0;
-                case PropsRelop.RELOP_LE: return c <= 0;
-                case PropsRelop.RELOP_GT: return c > 0;
-                case PropsRelop.RELOP_GE: return c >= 0;
                 case PropsRelop.RELOP_EQ: return c == 0;
-                case PropsRelop.RELOP_NE: return c != 0;
             }
             throw new NotSupportedException("stand-in: relop " + _restriction.relop + " is not supported");
         }

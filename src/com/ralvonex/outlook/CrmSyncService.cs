@@ -32,14 +32,6 @@ namespace CrmSynchAddIn.com.ralvonex.outlook
 			return (bool)results[0];
 		}
 
-		[SoapDocumentMethod("http://tempuri.org/CRMtool/CrmSyncService/ListCompanies", RequestNamespace = "http://tempuri.org/CRMtool/CrmSyncService", ResponseNamespace = "http://tempuri.org/CRMtool/CrmSyncService", Use = SoapBindingUse.Literal, ParameterStyle = SoapParameterStyle.Wrapped)]
-		[return: XmlArrayItem(IsNullable = false)]
-		public Company[] ListCompanies()
-		{
-			object[] results = Invoke("ListCompanies", new object[0]);
-			return (Company[])results[0];
-		}
-
 		[SoapDocumentMethod("http://tempuri.org/CRMtool/CrmSyncService/IsAuthenticated", RequestNamespace = "http://tempuri.org/CRMtool/CrmSyncService", ResponseNamespace = "http://tempuri.org/CRMtool/CrmSyncService", Use = SoapBindingUse.Literal, ParameterStyle = SoapParameterStyle.Wrapped)]
 		public bool IsAuthenticated()
 		{
