@@ -165,28 +165,29 @@ namespace CrmSynchAddIn.Tests
                 using (new ModalAnswer(form => ModalAnswer.Press(form, form is InitForm ? "Cancel" : "Yes")))
                     log = ClickSynch(host);
                 Assert.DoesNotContain("Contact Synch complete", log);
-                using (new ModalAnswer(Choose("Smith, John", "Jones, Mary")))
+                using (new ModalAnswer(Choose("Smith, John", "Private, Peter")))
                     log = ClickSynch(host);
                 Assert.Contains("Found 2 selected Outlook contacts for initial synch", log);
 
                 var john = Item<ContactItem>(host, OlDefaultFolders.olFolderContacts, c => c.FirstName == "John");
                 var mary = Item<ContactItem>(host, OlDefaultFolders.olFolderContacts, c => c.FirstName == "Mary");
                 var peter = Item<ContactItem>(host, OlDefaultFolders.olFolderContacts, c => c.FirstName == "Peter");
-                int johnId = john.ContactID(), maryId = mary.ContactID();
+                int johnId = john.ContactID(), peterId = peter.ContactID();
                 Assert.Contains("<LastName>Smith</LastName>", ServerFile("contacts", johnId));
-                Assert.Contains("<LastName>Jones</LastName>", ServerFile("contacts", maryId));
-                Assert.Equal(0, peter.ContactID());
-                Assert.Equal(2, Convert.ToInt32(peter.PropertyAccessor.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x00360003")));
+                Assert.Contains("<LastName>Private</LastName>", ServerFile("contacts", peterId));
+                // Mary, left unselected, is marked Private and never sent.
+                Assert.Equal(0, mary.ContactID());
+                Assert.Equal(2, Convert.ToInt32(mary.PropertyAccessor.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x00360003")));
 
                 // Outlook -> server and server -> Outlook. The store stamps saves in whole seconds,
                 // so the edit waits for the second after the sync's own stamps.
                 Thread.Sleep(1000);
-                mary.LastName = "Jones-Miller";
-                mary.Save();
+                peter.LastName = "Public";
+                peter.Save();
                 EditServerFile("contacts", johnId, "Springfield", "Boston");
                 log = ClickSynch(host);
                 Assert.Contains("Found 1 changed Outlook contacts", log);
-                Assert.Contains("<LastName>Jones-Miller</LastName>", ServerFile("contacts", maryId));
+                Assert.Contains("<LastName>Public</LastName>", ServerFile("contacts", peterId));
                 Assert.Equal("Boston", john.PropertyAccessor.GetProperty("http://schemas.microsoft.com/mapi/id/{00062004-0000-0000-C000-000000000046}/8046001F"));
 
                 // "Sync all server contacts": one the server holds and Outlook lacks is created.
