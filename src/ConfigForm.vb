@@ -31,6 +31,7 @@ Public Class ConfigForm
                     gstrUserName = frm.txtUserName.Text
                     gstrPassword = frm.txtPassword.Text
                 End If
+                frm.Dispose()
                 frm = Nothing
             End If
         End If
@@ -53,6 +54,7 @@ Public Class ConfigForm
             gstrPassword = frm.txtPassword.Text
         End If
         SetBtnLoginCaption()
+        frm.Dispose()
         frm = Nothing
 
     End Sub

@@ -1854,7 +1854,9 @@ Namespace CrmSynchAddIn
                     If Not IO.File.Exists(mstrDeleteXMLPath) Then
                         'no cache on disk; load same
                         xmlProfileDoc.Save(mstrDeleteXMLPath)
-                        ' The profile copy becomes the disk cache as it is.
+                        ' The profile copy becomes the disk cache as it is, and counts as merged.
+                        mblnMerged = True
+                        mstrProfileQ = ""
                         Exit Sub
                     Else
                         ' Both copies exist, so entries are merged one by one below.
@@ -1870,7 +1872,10 @@ Namespace CrmSynchAddIn
                                                         mstrDeleteXMLPath, ex.Message))
                             'if it doesn't load, replace it with the profile property
                             CleanAndSaveDeleteQ(xmlProfileDoc)
-                            ' The replacement file comes from the profile queue.
+                            ' The replacement file comes from the profile queue, which counts as
+                            ' merged.
+                            mblnMerged = True
+                            mstrProfileQ = ""
                             Exit Sub
                         End Try
 
@@ -2004,7 +2009,7 @@ Namespace CrmSynchAddIn
                         strType = "Contact"
                     End If
 
-                    ' Removes every queued node for this ID and type from the document.
+                    ' Removes every later queued node for this ID and type; the first one stays.
                     RemoveDuplicateIDs(ndeRoot, strID, strType)
                 Next
 
@@ -2016,14 +2021,15 @@ Namespace CrmSynchAddIn
         End Sub
 
         ''' <summary>
-        ''' Deletes every queued node for this ID whose Type, or MessageType when Type is empty,
-        ''' matches, so that the server never gets two deletes for the same item.
+        ''' Keeps the first queued node for this ID whose Type, or MessageType when Type is empty,
+        ''' matches, and deletes every later one, so that the server gets one delete for the item.
         ''' </summary>
         Private Sub RemoveDuplicateIDs(ByRef xmlRoot As XmlElement, ByVal ID As String, ByVal Type As String)
             Dim strSource As String = ClassName & "RemoveDuplicateIDs"
             Dim oldNodes As XmlNodeList
             Dim oldNode As XmlNode
             Dim strType As String
+            Dim blnKept As Boolean
 
             'this routine accomodates the condition where the CRMContactID
             'in a contact whose synch failed and was queued for later synch
@@ -2033,14 +2039,18 @@ Namespace CrmSynchAddIn
             'which reversed another user's create and update...
             Try
                 ' Matches both the new ID and the old ContactID attribute names.
-                oldNodes = xmlRoot.SelectNodes("//msg[(@ID='" & ID & "' or @ContactID='" & ID & "']")
+                oldNodes = xmlRoot.SelectNodes("//msg[(@ID='" & ID & "' or @ContactID='" & ID & "')]")
                 For Each oldNode In oldNodes
-                    strType = oldNode.Attributes.GetNamedItem("Type").InnerText
+                    ' GetAttribute gives "" for an attribute the entry lacks (older entries).
+                    strType = DirectCast(oldNode, XmlElement).GetAttribute("Type")
                     ' An empty Type falls back to MessageType for older entries.
                     If Len(strType) = 0 Then
-                        strType = oldNode.Attributes.GetNamedItem("MessageType").InnerText
+                        strType = DirectCast(oldNode, XmlElement).GetAttribute("MessageType")
                     End If
-                    If strType.Equals(Type) Then
+                    If strType.Equals(Type) AndAlso Not blnKept Then
+                        ' The first match in document order stays queued.
+                        blnKept = True
+                    ElseIf strType.Equals(Type) Then
                         mLog.Verbose(strSource, String.Format("deleting duplicate node with ID:{0}, Type:{1}", _
                                                                 ID, Type))
                         ' Removed from the document; the caller saves the file.

@@ -19,17 +19,19 @@ Public Class ZipLib
         Dim strProcedureName As String = ClassName & "ZipDirectory"
         gclsBase.Logger.Verbose(strProcedureName, "Zipping contents of " & SourceDirectory)
         Try
-            Dim strmZipOutputStream As ICSharpCode.SharpZipLib.Zip.ZipOutputStream = _
+            ' Using releases the archive and its file even when a step below throws.
+            Using strmZipOutputStream As ICSharpCode.SharpZipLib.Zip.ZipOutputStream = _
             New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(File.Create(DestinationFile))
-            ' Level is clamped into 0 to 9. For example, 12 becomes 9 and -1 becomes 0.
-            If Level > 9 Then Level = 9
-            If Level < 0 Then Level = 0
-            strmZipOutputStream.SetLevel(Level)   '0-9, 9 being the highest level of compression
-            ZipFiles(SourceDirectory, strmZipOutputStream, objCrc32, SourceDirectory, Recursive)
-            ' Finish is important to ensure trailing information for a Zip file is appended.  Without this
-            ' the created file may not open due to missing information.
-            strmZipOutputStream.Finish()
-            strmZipOutputStream.Close()
+                ' Level is clamped into 0 to 9. For example, 12 becomes 9 and -1 becomes 0.
+                If Level > 9 Then Level = 9
+                If Level < 0 Then Level = 0
+                strmZipOutputStream.SetLevel(Level)   '0-9, 9 being the highest level of compression
+                ZipFiles(SourceDirectory, strmZipOutputStream, objCrc32, SourceDirectory, Recursive)
+                ' Finish is important to ensure trailing information for a Zip file is appended.  Without this
+                ' the created file may not open due to missing information.
+                strmZipOutputStream.Finish()
+                strmZipOutputStream.Close()
+            End Using
         Catch ex As Exception
             gclsBase.Logger.Error(strProcedureName, ex.Message)
         Finally
@@ -43,20 +45,21 @@ Public Class ZipLib
     Private Sub ZipFiles(ByVal strDirectory As String, ByRef strmZipOutputStream As ICSharpCode.SharpZipLib.Zip.ZipOutputStream, ByRef objCrc32 As ICSharpCode.SharpZipLib.Checksums.Crc32, ByVal RootDir As String, Optional ByVal Recursive As Boolean = True)
         Dim strFiles As String() = Directory.GetFiles(strDirectory)
         Dim strFile As String = Nothing
+        Dim strmFile As FileStream = Nothing
         Dim strProcedureName As String = ClassName & "ZipFiles"
 
         Try
             For Each strFile In strFiles
                 gclsBase.Logger.Verbose(strProcedureName, "Zipping " & strFile & " in " & strDirectory)
-                Dim strmFile As FileStream = File.OpenRead(strFile)
+                strmFile = File.OpenRead(strFile)
                 ' The whole file is read into one buffer sized from its length, and CInt limits
                 ' this to files under 2 GB. An empty file gives a zero-length buffer.
                 Dim abyBuffer(CInt(strmFile.Length - 1)) As Byte
                 strmFile.Read(abyBuffer, 0, abyBuffer.Length)
-                ' Entry names are the full path with RootDir removed. For example, root C:\data
-                ' and file C:\data\sub\a.txt give \sub\a.txt. Replace removes every occurrence of
-                ' RootDir, not only the leading one.
-                Dim objZipEntry As New ICSharpCode.SharpZipLib.Zip.ZipEntry(strFile.Replace(RootDir, ""))
+                ' Entry names are the full path with RootDir removed, then cleaned. For example,
+                ' root C:\data and file C:\data\sub\a.txt give sub/a.txt. Replace removes every
+                ' occurrence of RootDir, not only the leading one.
+                Dim objZipEntry As New ICSharpCode.SharpZipLib.Zip.ZipEntry(ICSharpCode.SharpZipLib.Zip.ZipEntry.CleanName(strFile.Replace(RootDir, ""), True))
                 With objZipEntry
                     ' Entries are stamped with the current time, not the file's own modification
                     ' time.
@@ -82,6 +85,8 @@ Public Class ZipLib
             End If
         Catch ex As Exception
             gclsBase.Logger.Error(strProcedureName, "Directory=" & strDirectory & "; File=" & strFile & ";" & ex.Message)
+            ' A file whose reading failed is still open here; closing a closed one does nothing.
+            If strmFile IsNot Nothing Then strmFile.Close()
         End Try
     End Sub
 End Class

@@ -393,7 +393,11 @@ Public Class frmInit
                                 ' the caller.
                                 Me.DialogResult = Windows.Forms.DialogResult.OK
                             Else
-                                ' Cancel leaves the form open without setting DialogResult.
+                                ' Cancel leaves the form open without setting DialogResult, stops
+                                ' the progress bar and goes back to the selection step as Back does;
+                                ' the next Next writes the sensitivities again.
+                                EndProgress()
+                                btnBack_Click(sender, e)
                                 Exit Sub
                             End If
                         ElseIf Me.SelectedContacts.Length < 1 Then
@@ -403,6 +407,8 @@ Public Class frmInit
                             If Resp = MsgBoxResult.Ok Then
                                 Me.DialogResult = Windows.Forms.DialogResult.OK
                             Else
+                                EndProgress()
+                                btnBack_Click(sender, e)
                                 Exit Sub
                             End If
                         ElseIf Me.SelectedContacts.Length > 0 Then
@@ -419,6 +425,8 @@ Public Class frmInit
                             If Resp = MsgBoxResult.Ok Then
                                 Me.DialogResult = Windows.Forms.DialogResult.OK
                             Else
+                                EndProgress()
+                                btnBack_Click(sender, e)
                                 Exit Sub
                             End If
                         ElseIf Me.SelectedEvents.Length < 1 Then
@@ -428,6 +436,8 @@ Public Class frmInit
                             If Resp = MsgBoxResult.Ok Then
                                 Me.DialogResult = Windows.Forms.DialogResult.OK
                             Else
+                                EndProgress()
+                                btnBack_Click(sender, e)
                                 Exit Sub
                             End If
                         ElseIf Me.SelectedEvents.Length > 0 Then
@@ -463,8 +473,9 @@ Public Class frmInit
             vwPrivate.Sort = "[ServerID] ASC"
             For i = 0 To vwPrivate.Count - 1
                 dv = vwPrivate.Item(i)
-                ' Rows sorted at or after the first ServerID of "2" are not updated.
-                If dv.Item("ServerID").ToString = "2" Then Exit For
+                ' The loop ends where the rows cross over to the Sync side. No row of the Private
+                ' view has Selected set, so every one of them is updated.
+                If CBool(dv.Item("Selected")) Then Exit For
                 modOutlook.SetSensitivity(2, dv.Item("SynchID").ToString)
             Next
             ' Restore the Name sort so the virtual lists still line up with the order the user

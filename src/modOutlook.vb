@@ -520,7 +520,11 @@ Module modOutlook
                 If objReg Is Nothing Then
                     Return 0
                 Else
-                    Return objReg.SubKeyCount
+                    Try
+                        Return objReg.SubKeyCount
+                    Finally
+                        objReg.Close()
+                    End Try
                 End If
             End With
         Catch ex As Exception

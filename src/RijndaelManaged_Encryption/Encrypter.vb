@@ -54,9 +54,9 @@ Namespace CrmSynchAddIn.RijndaelManaged_Encryption
                     Dim msEncrypt As New MemoryStream()
                     Dim csEncrypt As CryptoStream = New CryptoStream(msEncrypt, ct, CryptoStreamMode.Write)
 
-                    ' ASCIIEncoding turns every character above 127 into '?', so only 7-bit text
-                    ' comes back unchanged after decryption.
-                    EncIn = ascEnc.GetBytes(strInput)
+                    ' UTF-8 gives ASCII text the same bytes as before and keeps every other
+                    ' character, so the text comes back unchanged after decryption.
+                    EncIn = Encoding.UTF8.GetBytes(strInput)
 
                     csEncrypt.Write(EncIn, 0, EncIn.Length)
                     ' FlushFinalBlock pads and writes the last block; without it ToArray would
@@ -66,7 +66,9 @@ Namespace CrmSynchAddIn.RijndaelManaged_Encryption
 
                     b = msEncrypt.ToArray
 
-                    Return ascEnc.GetString(b)
+                    ' Latin-1 maps each cipher byte 0-255 to one character and back, so no byte
+                    ' is lost; bytes below 128 give the same characters ASCII gave.
+                    Return Encoding.GetEncoding(28591).GetString(b)
                     '///// Stream I/O End
                 End If
 
@@ -105,7 +107,8 @@ Namespace CrmSynchAddIn.RijndaelManaged_Encryption
                     Dim msEncrypt As New MemoryStream()
                     Dim csEncrypt As CryptoStream = New CryptoStream(msEncrypt, ct, CryptoStreamMode.Write)
 
-                    EncIn = ascEnc.GetBytes(strInput)
+                    ' UTF-8, as in Encrypt: ASCII text keeps its old bytes.
+                    EncIn = Encoding.UTF8.GetBytes(strInput)
 
                     csEncrypt.Write(EncIn, 0, EncIn.Length)
                     csEncrypt.FlushFinalBlock()
@@ -143,9 +146,9 @@ Namespace CrmSynchAddIn.RijndaelManaged_Encryption
                     Dim ct As ICryptoTransform = rij_alg.CreateDecryptor(Key, IV)
 
 
-                    ' The string is turned back into bytes with the same ASCII encoding Encrypt
+                    ' The string is turned back into bytes with the same Latin-1 encoding Encrypt
                     ' used to build it.
-                    EnBin = ascEnc.GetBytes(strEncrypt)
+                    EnBin = Encoding.GetEncoding(28591).GetBytes(strEncrypt)
 
                     '///// Stream I/O  Start
                     Dim msDecrypt As New MemoryStream(EnBin)
@@ -155,9 +158,11 @@ Namespace CrmSynchAddIn.RijndaelManaged_Encryption
                     ' elements.
                     toSplit = New Byte(EnBin.Length) {}
 
-                    csDecrypt.Read(toSplit, 0, toSplit.Length)
+                    ' Only the bytes Read returns are the plaintext; the rest of the buffer is
+                    ' unused.
+                    Dim intRead As Integer = csDecrypt.Read(toSplit, 0, toSplit.Length)
 
-                    Return ascEnc.GetString(toSplit)
+                    Return Encoding.UTF8.GetString(toSplit, 0, intRead)
                 End If
 
             Catch excInstance As Exception
@@ -237,7 +242,9 @@ Namespace CrmSynchAddIn.RijndaelManaged_Encryption
                         End If
                     Next ic
 
-                    Return sb.ToString
+                    ' sb took one character per byte before the first zero, so its length is the
+                    ' byte count of the UTF-8 text EncryptB wrote.
+                    Return Encoding.UTF8.GetString(btb, 0, sb.Length)
                 End If
 
             Catch excInstance As Exception
