@@ -19,7 +19,7 @@ if [ $# -gt 0 ] && [ "${1#--}" = "$1" ]; then cp "$1" "$mailbox"; shift; fi
 [ -f run/AutoUpdate.xml ] || cat > run/AutoUpdate.xml <<'XML'
 <update>
   <currentVersion>1.0.0</currentVersion>
-  <downloadURL>http://127.0.0.1:18080/CRMtool%20Sync%20for%20Outlook.exe</downloadURL>
+  <downloadURL>https://127.0.0.1:18080/CRMtool%20Sync%20for%20Outlook.exe</downloadURL>
 </update>
 XML
 

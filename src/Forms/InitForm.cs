@@ -442,8 +442,8 @@ namespace CrmSynchAddIn.Forms
             Close();
         }
         /// <summary>
-        /// With no contacts, the selection steps are skipped. _step is set to 3 so the relabelled
-        /// OK button goes straight to the finished case in BtnNextClick.
+        /// With no contacts (or events), the selection steps are skipped. _step is set to 3 so the
+        /// relabelled OK button goes straight to the finished case in BtnNextClick.
         /// </summary>
         private void FormLoad(object sender, EventArgs e)
         {
@@ -452,9 +452,8 @@ namespace CrmSynchAddIn.Forms
             {
                 pnl0.BringToFront();
                 Text = string.Format("{0} - {1}", Resources.initial_synch, ItemType);
-                // This checks Contacts even when ItemType is Calendar, so an appointment run with
-                // an empty or null Contacts list also takes the "nothing to do" path.
-                if (Contacts == null || Contacts.Count == 0)
+                // The list checked is the one for ItemType.
+                if (ItemType == Globals.SynchType.Calendar ? CallBackEvents == null || CallBackEvents.Count == 0 : Contacts == null || Contacts.Count == 0)
                 {
                     lblIntro0.Text = Resources.contacts_intro_0a;
                     lblIntro1.Text = Resources.contacts_intro_1a;
@@ -761,8 +760,6 @@ namespace CrmSynchAddIn.Forms
                                 SelectedContacts = GetSelectedContacts();
                                 if (SelectedContacts == null)
                                 {
-                                    // Cancel returns here with _step already at 2, while ShowPanel
-                                    // has disabled Back and Next.
                                     DialogResult res = MessageBox.Show(Resources.no_Contacts_to_sync + Environment.NewLine + Resources.Continue_anyway, Resources.app_name, MessageBoxButtons.OKCancel, MessageBoxIcon.Question);
                                     if (res == DialogResult.OK)
                                     {
@@ -774,6 +771,8 @@ namespace CrmSynchAddIn.Forms
                                     else
                                     {
                                         //go back to the form so they can do it again
+                                        Timer1.Enabled = false;
+                                        BtnBackClick(sender, e);
                                         return;
                                     }
                                 }
@@ -787,6 +786,8 @@ namespace CrmSynchAddIn.Forms
                                     else
                                     {
                                         //go back to the form so they can do it again
+                                        Timer1.Enabled = false;
+                                        BtnBackClick(sender, e);
                                         return;
                                     }
                                 }
@@ -812,6 +813,8 @@ namespace CrmSynchAddIn.Forms
                                     else
                                     {
                                         //go back to the form so they can do it again
+                                        Timer1.Enabled = false;
+                                        BtnBackClick(sender, e);
                                         return;
                                     }
                                 }
@@ -825,6 +828,8 @@ namespace CrmSynchAddIn.Forms
                                     else
                                     {
                                         //go back to the form so they can do it again
+                                        Timer1.Enabled = false;
+                                        BtnBackClick(sender, e);
                                         return;
                                     }
                                 }
@@ -860,13 +865,13 @@ namespace CrmSynchAddIn.Forms
         {
             try
             {
-                // Sorted by ServerID ascending. The loop stops at the first row whose ServerID is
-                // 2, so only rows sorted before it are marked Private.
+                // Sorted by ServerID ascending. The loop stops at the first row that has crossed
+                // over to the synch side, so every row on the private side is marked Private.
                 _privateView.Sort = "[ServerID] ASC";
                 for (int i = 0; i < _privateView.Count; i++)
                 {
                     DataRowView thisContact = _privateView[i];
-                    if (thisContact["ServerID"].ToString() == "2")
+                    if ((bool)thisContact["Selected"])
                     {
                         break;
                     }

@@ -125,6 +125,8 @@ namespace CrmSynchAddIn.Forms
 		private void ValidateLogin()
 		{
 			ShowSpinner(true);
+			// OK stays disabled until the reply arrives: the worker takes one login at a time.
+			btnOK.Enabled = false;
 			// The field values are copied into a struct here because the worker thread must not
 			// read the text boxes.
 			_bw.RunWorkerAsync(new LoginParams { UserName = txtUserName.Text, Password = txtPassword.Text });
@@ -150,6 +152,7 @@ namespace CrmSynchAddIn.Forms
 		private void BwRunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
 		{
 			ShowSpinner(false);
+			btnOK.Enabled = true;
 			// If dialog was cancelled, probably waiting for login response after the form closed
 			if (e.Cancelled) DialogResult = DialogResult.Cancel;
 			// Otherwise process login response

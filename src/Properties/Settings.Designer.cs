@@ -51,7 +51,7 @@ namespace CrmSynchAddIn.Properties {
         
         [global::System.Configuration.ApplicationScopedSettingAttribute()]
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
-        [global::System.Configuration.DefaultSettingValueAttribute("http://www.updates.example/Marketing_Collateral/CRM-Sync/AutoUpdate.xml")]
+        [global::System.Configuration.DefaultSettingValueAttribute("https://www.updates.example/Marketing_Collateral/CRM-Sync/AutoUpdate.xml")]
         public string UpdateURL {
             get {
                 return ((string)(this["UpdateURL"]));

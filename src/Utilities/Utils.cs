@@ -385,22 +385,32 @@ namespace CrmSynchAddIn.Utilities
                 // delete 'orphaned' item from Outlook folder, if it exists
                 if (!string.IsNullOrEmpty(entryid))
                 {
-                    switch (fieldName)
+                    // Redemption raises an error for an item that is already gone from the store:
+                    // there is nothing left to delete, and the remaining rows are still cleaned.
+                    try
                     {
-                        case "CallBackID":
-                            var rdoapt = (RDOAppointmentItem) rdoSession.GetMessageFromID(entryid, storeId);
-                            if (rdoapt != null)
-                            {
-                                rdoapt.Delete();
-                            }
-                            break;
-                        case "ContactID":
-                            var rdocontact = (RDOContactItem) rdoSession.GetMessageFromID(entryid, storeId);
-                            if (rdocontact != null)
-                            {
-                                rdocontact.Delete();
-                            }
-                            break;
+                        switch (fieldName)
+                        {
+                            case "CallBackID":
+                                var rdoapt = (RDOAppointmentItem) rdoSession.GetMessageFromID(entryid, storeId);
+                                if (rdoapt != null)
+                                {
+                                    rdoapt.Delete();
+                                    DisposeObject(rdoapt);
+                                }
+                                break;
+                            case "ContactID":
+                                var rdocontact = (RDOContactItem) rdoSession.GetMessageFromID(entryid, storeId);
+                                if (rdocontact != null)
+                                {
+                                    rdocontact.Delete();
+                                    DisposeObject(rdocontact);
+                                }
+                                break;
+                        }
+                    }
+                    catch (COMException)
+                    {
                     }
                 }
                 dt[i].Delete();
@@ -437,13 +447,14 @@ namespace CrmSynchAddIn.Utilities
             if (MessageBox.Show(string.Format(alert, Environment.NewLine), Properties.Resources.app_name,
                 MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) == DialogResult.No) return true;
 
-            var url = "http://www.updates.example/Marketing_Collateral/CRM-Sync/CRMtool%20Sync%20for%20Outlook.exe";
+            var url = "https://www.updates.example/Marketing_Collateral/CRM-Sync/CRMtool%20Sync%20for%20Outlook.exe";
             var node = doc.SelectSingleNode("//downloadURL");
             if (node != null)
             {
                 Uri link;
+                // Only an https address is opened, so the download cannot be swapped on the way.
                 if (Uri.TryCreate(node.InnerText.Trim(), UriKind.Absolute, out link) &&
-                    (link.Scheme == Uri.UriSchemeHttp || link.Scheme == Uri.UriSchemeHttps))
+                    link.Scheme == Uri.UriSchemeHttps)
                 {
                     url = link.AbsoluteUri;
                 }

@@ -7,7 +7,8 @@ namespace CrmSynchAddIn.Utilities
     {
         public static void ZipDirectory(string sourceDirectory, string destinationFile, int level, bool recursive)
         {
-            using (var zip = new ZipFile(destinationFile))
+            // A new archive each time: an archive left from an earlier run is replaced, not added to.
+            using (var zip = new ZipFile())
             {
                 zip.CompressionLevel = (CompressionLevel)level;
                 foreach (var file in System.IO.Directory.GetFiles(sourceDirectory))
@@ -22,7 +23,7 @@ namespace CrmSynchAddIn.Utilities
                     }
                 }
                 
-                zip.Save();
+                zip.Save(destinationFile);
             }
         }
 

@@ -283,6 +283,8 @@ namespace CrmSynchAddIn.Tests
         {
             using (var host = new AddInHost())
             {
+                // An archive left from an earlier run is replaced.
+                Utilities.ZipLib.ZipDirectory((string)AddInHost.Get(host.Connect, "_logDirectory"), Path.Combine(Path.GetTempPath(), "Logs.zip"), 9, true);
                 Click(host, "Support");
                 var mail = (MailItem)host.App.DisplayedItems.Single();
                 Assert.Equal("CRMtool Sync for Outlook Technical Support Request", mail.Subject);
@@ -310,7 +312,10 @@ namespace CrmSynchAddIn.Tests
         public void LogMessageSendsAReceivedMailAndItsAttachmentToTheCrm()
         {
             CrmServerProcess.EnsureStarted();
-            using (var host = new AddInHost())
+            // The user was only a blind-copy recipient: the received mail lists no recipient.
+            var mailbox = Path.Combine(AddInHost.WorkDir, "blind-copy.xml");
+            File.WriteAllText(mailbox, File.ReadAllText("sample-store.xml").Replace("<recipient type=\"1\" name=\"Outlook User\" address=\"user@example.test\"/>", ""));
+            using (var host = new AddInHost(mailbox: mailbox))
             {
                 Globals.UserName = "alice";
                 Globals.Password = "secret";
@@ -404,10 +409,17 @@ namespace CrmSynchAddIn.Tests
             using (var host = new AddInHost())
             {
                 var prompts = TickWithUpdateFile(host, "<update><currentVersion>1.0.1</currentVersion>" +
-                                                       "<downloadURL>http://127.0.0.1:18082/CRMtool Sync 1.0.1.exe</downloadURL></update>", "Yes");
+                                                       "<downloadURL>https://127.0.0.1:18082/CRMtool Sync 1.0.1.exe</downloadURL></update>", "Yes");
                 Assert.Single(prompts);
-                WaitFor(() => StandIns().Contains("xdg-open http://127.0.0.1:18082/CRMtool%20Sync%201.0.1.exe"));
+                WaitFor(() => StandIns().Contains("xdg-open https://127.0.0.1:18082/CRMtool%20Sync%201.0.1.exe"));
                 Assert.Equal(DateTime.Today, ((DateTime)AddInHost.Get(host.Connect, "_lastUpdateCheck")).Date);
+
+                // A plain http address is not opened; the default https download is.
+                SyncTests.Set(host.Connect, "_lastUpdateCheck", DateTime.MinValue);
+                TickWithUpdateFile(host, "<update><currentVersion>1.0.1</currentVersion>" +
+                                         "<downloadURL>http://127.0.0.1:18082/CRMtool Sync 1.0.1.exe</downloadURL></update>", "Yes");
+                WaitFor(() => StandIns().Contains("xdg-open https://www.updates.example/Marketing_Collateral/CRM-Sync/CRMtool%20Sync%20for%20Outlook.exe"));
+                Assert.DoesNotContain("xdg-open http://127.0.0.1:18082/CRMtool%20Sync%201.0.1.exe", StandIns());
             }
         }
 
@@ -495,19 +507,19 @@ namespace CrmSynchAddIn.Tests
             using (var host = new AddInHost())
             {
                 Globals.UserName = "alice";
-                Globals.Password = "secret";
+                Globals.Password = "sécret";
                 AddInHost.Call(host.Connect, "AddToDeleteCache", 42, "Contact");
                 store = host.StorePath;
             }
             var text = File.ReadAllText(store);
-            Assert.DoesNotContain("736563726574", text, StringComparison.OrdinalIgnoreCase);  // "secret" in hex
+            Assert.DoesNotContain("73C3A963726574", text, StringComparison.OrdinalIgnoreCase);  // "sécret" in hex
             Assert.DoesNotContain("616C696365", text, StringComparison.OrdinalIgnoreCase);    // "alice"
             File.Delete(DeleteQueue);
 
             using (new AddInHost(mailbox: store))
             {
                 Assert.Equal("alice", Globals.UserName);
-                Assert.Equal("secret", Globals.Password);
+                Assert.Equal("sécret", Globals.Password);
                 Assert.Equal("42", (string)XDocument.Load(DeleteQueue).Root.Elements("msg").Single().Attribute("ID"));
             }
         }

@@ -24,7 +24,6 @@ namespace CrmSynchAddIn.Utilities.RijndaelManaged_Encryption
         /// <returns></returns>
         public byte[] EncryptB(string input, byte[] key, byte[] iv)
         {
-            var ascii = new ASCIIEncoding();
             var provider = new RijndaelManaged();
             const string methodName = Class + "EncryptB";
             if (string.IsNullOrEmpty(input)) return null;
@@ -36,7 +35,7 @@ namespace CrmSynchAddIn.Utilities.RijndaelManaged_Encryption
                 {
                     using (var crypto = new CryptoStream(stream, transform, CryptoStreamMode.Write))
                     {
-                        var bytes = ascii.GetBytes(input);
+                        var bytes = Encoding.UTF8.GetBytes(input);
                         crypto.Write(bytes, 0, bytes.Length);
                         crypto.FlushFinalBlock();
                     }
@@ -59,7 +58,6 @@ namespace CrmSynchAddIn.Utilities.RijndaelManaged_Encryption
         public string DecryptB(byte[] encrypted, byte[] key, byte[] iv)
         {
             var provider = new RijndaelManaged();
-            var sb = new StringBuilder();
             const string methodName = Class + "DecryptB";
             try
             {
@@ -72,15 +70,9 @@ namespace CrmSynchAddIn.Utilities.RijndaelManaged_Encryption
                     {
                         var encoded = new byte[encrypted.Length + 1];
                         crypto.Read(encoded, 0, encoded.Length);
-                        for (int i = 0; i < encoded.Length; i++)
-                        {
-                            if (encoded[i] == 0)
-                            {
-                                break;
-                            }
-                            sb.Append((char)encoded[i]);
-                        }
-                        return sb.ToString();
+                        // The text ends at the first zero byte of the buffer.
+                        int length = Array.IndexOf(encoded, (byte)0);
+                        return Encoding.UTF8.GetString(encoded, 0, length < 0 ? encoded.Length : length);
                     }
                 }
             }
