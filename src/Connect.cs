@@ -1151,9 +1151,10 @@ namespace CrmSynchAddIn
             string sender = item.Sent ? redItem.Sender.SMTPAddress : currentUser.SMTPAddress;
             SafeRecipients recips = redItem.Recipients;
             // Recipients are 1-based. ButtonClick refuses unsent mail with no recipients before it
-            // gets here.
-            SafeRecipient recip1 = recips.Item(1);
-            Redemption.AddressEntry recip1Address = recip1.AddressEntry;
+            // gets here; received mail has none when the user was only a blind-copy recipient,
+            // and then its sender is the SyncAddress.
+            SafeRecipient recip1 = recips.Count > 0 ? recips.Item(1) : null;
+            Redemption.AddressEntry recip1Address = recip1 != null ? recip1.AddressEntry : null;
             DateTime dateSent = item.Sent ? DateTime.SpecifyKind(item.SentOn, DateTimeKind.Local) : DateTime.Now;
             // Read by raw tag. A null or empty result falls back to the EntryID for sent items.
             string messageId = Convert.ToString(redItem.Fields[0x1035001F]);
@@ -1202,10 +1203,9 @@ namespace CrmSynchAddIn
 
             // Post needs Globals.SyncContext to have been set by InitSyncContext.
             Globals.SyncContext.Post(ShowNotification, string.Format("Logging message{0}   {1}", Environment.NewLine, redMsg.Subject));
-            // This shares _syncActionThread with the sync steps, which abort any live thread held
-            // there before starting their own.
-            _syncActionThread = new Thread(SynchAction.LogMessage);
-            _syncActionThread.Start(redMsg);
+            // The log has a thread of its own, out of the sync steps' _syncActionThread. It waits
+            // while a sync holds SynchAction (RunSynch locks it), since both use its state.
+            new Thread(arg => { lock (SynchAction) SynchAction.LogMessage(arg); }) { IsBackground = true }.Start(redMsg);
         }
         #endregion
 
@@ -1213,7 +1213,9 @@ namespace CrmSynchAddIn
         /// Runs on a thread-pool thread from ShowSynch or on the timer thread.
         /// SynchAction.InProcess covers work already running inside SynchAction, and SyncInProgress
         /// covers this method. SyncInProgress is cleared on both the login-failure path and the
-        /// normal path.
+        /// normal path. The lock on SynchAction is taken without waiting, so two threads cannot
+        /// both start a sync, and held until SyncInProgress is cleared; a message being logged
+        /// holds it too.
         /// </summary>
         private void RunSynch(object arg)
         {
@@ -1223,7 +1225,7 @@ namespace CrmSynchAddIn
                 return;
             }
             
-            if (SyncInProgress)
+            if (SyncInProgress || !Monitor.TryEnter(SynchAction))
             {
                 _logger.Info(Class + "RunSynch", "skipping synch: SyncInProgress == true");
                 return;
@@ -1238,6 +1240,7 @@ namespace CrmSynchAddIn
                 _logger.Action("Login failed; unable to synch");
                 _logger.Action("",false, true);
                 SyncInProgress = false;
+                Monitor.Exit(SynchAction);
             }
             else
             {
@@ -1281,6 +1284,7 @@ namespace CrmSynchAddIn
                 }
                 _logger.Action("", false, true);
                 SyncInProgress = false;
+                Monitor.Exit(SynchAction);
             }
         }
 
@@ -1398,9 +1402,8 @@ namespace CrmSynchAddIn
                         _logger.Action("Found " + contactList.Count + " changed Outlook contacts");
                     }
 
-                    // The field holds only one thread. Whatever is still running in it, such as a
-                    // message-logging thread started by LogMessage, is aborted before the sync
-                    // starts its own.
+                    // The field holds only one thread. Whatever is still running in it is aborted
+                    // before the sync starts its own.
                     if (_syncActionThread != null)
                     {
                         if (_syncActionThread.IsAlive)
@@ -2401,9 +2404,9 @@ namespace CrmSynchAddIn
         private void MergeQueues()
         {
              // Merges the delete queue that was stored in the profile message (_profileQ) into the
-             // disk file, once per session. _merged is set only when the full path finishes. The
-             // early returns (no disk file, an unreadable disk file, a disk file with no root)
-             // leave _merged false and _profileQ as it was.
+             // disk file, once per session. _merged is set when the profile copy has been handled:
+             // by the full path, or by becoming the disk file when there is none or it is
+             // unreadable. A disk file with no root leaves _merged false and _profileQ as it was.
              var addedToDisk = false;
 
             try
@@ -2432,6 +2435,8 @@ namespace CrmSynchAddIn
                     {
                         // With no disk file, the profile copy simply becomes the disk queue.
                         sharedQ.Save(_deleteXmlPath);
+                        _merged = true;
+                        _profileQ = "";
                         return;
                     }
                     _logger.Verbose( Class + "MergeQueues", "found file at " + _deleteXmlPath);
@@ -2446,6 +2451,8 @@ namespace CrmSynchAddIn
                         // An unreadable disk file is replaced by the profile copy after its
                         // duplicate entries are handled.
                         CleanAndSaveDeleteQ(sharedQ);
+                        _merged = true;
+                        _profileQ = "";
                         return;
                     }
                     _logger.Verbose(Class + "MergeQueues", "loaded diskQ");
@@ -2598,20 +2605,28 @@ namespace CrmSynchAddIn
         {
             try
             {
-                XmlNodeList xmlMsgs = xmlRoot.SelectNodes("//msg[(@ID='" + id + "' or @ContactID='" + id + "']");
+                XmlNodeList xmlMsgs = xmlRoot.SelectNodes("//msg[(@ID='" + id + "' or @ContactID='" + id + "')]");
 
                 if (xmlMsgs == null)
                     return;
 
+                // The first entry of this id and type stays queued; only later copies are removed.
+                var kept = false;
                 foreach (XmlElement xmlMsg in xmlMsgs)
                 {
-                    string mailType = xmlMsg.Attributes.GetNamedItem("Type").InnerText;
+                    // GetAttribute gives "" for an attribute the entry lacks (older entries).
+                    string mailType = xmlMsg.GetAttribute("Type");
                     if (String.IsNullOrEmpty(mailType))
                     {
-                        mailType = xmlMsg.Attributes.GetNamedItem("MessageType").InnerText;
+                        mailType = xmlMsg.GetAttribute("MessageType");
                     }
                     if (!mailType.Equals(type))
                         continue;
+                    if (!kept)
+                    {
+                        kept = true;
+                        continue;
+                    }
 
                     _logger.Verbose(Class + "RemoveDuplicateIDs", "deleting duplicate node with ID:{0}, Type:{1}", id, type);
                     XmlNode xmlParent = xmlMsg.ParentNode;

@@ -159,6 +159,8 @@ namespace CrmSynchAddIn
             try
             {
                 var dView = tbl.DefaultView;
+                // The DefaultView is shared: a filter left by an earlier call is cleared first.
+                dView.RowFilter = "";
                 _logger.Verbose(Class + "GetAllContacts", "found {0} records", dView.Count);
                 for (var i = 0; i < dView.Count; i++)
                 {
@@ -187,9 +189,9 @@ namespace CrmSynchAddIn
                 // A row is reported only if it is not private, changed after lastUpdate, and
                 // changed after the add-in last stamped it. Edits written by SetLastUpdated move
                 // ServerLastModified forward, so they are not sent back to the server. The date is
-                // formatted with the invariant culture so the DataView expression parses the same
-                // way on any locale.
-                var filter = "[Sensitivity]=0 AND [LastModified]>'" + Convert.ToString(lastUpdate, CultureInfo.InvariantCulture) + "' AND [LastModified]>[ServerLastModified]";
+                // a #date# literal in the invariant culture, which the DataView expression parses
+                // the same way on any locale.
+                var filter = "[Sensitivity]=0 AND [LastModified]>#" + Convert.ToString(lastUpdate, CultureInfo.InvariantCulture) + "# AND [LastModified]>[ServerLastModified]";
                 var dView = tbl.DefaultView;
                 dView.RowFilter = filter;
                 _logger.Verbose(Class + "GetModifiedContacts", "found {0} records filtering on {1}", dView.Count, filter);

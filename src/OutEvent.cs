@@ -461,6 +461,12 @@ namespace CrmSynchAddIn
                         pattern.MonthOfYear = @event.MonthOfYear;
                         pattern.DayOfMonth = @event.DayOfMonth;
                         break;
+                    case rdoRecurrenceType.olRecursYearNth:
+                        pattern.Interval = @event.Interval;
+                        pattern.Instance = @event.Instance;
+                        pattern.DayOfWeekMask = @event.DayOfWeekMask;
+                        pattern.MonthOfYear = @event.MonthOfYear;
+                        break;
                 }
 
                 DateTime startDate = @event.PatternStartDate;
@@ -528,6 +534,12 @@ namespace CrmSynchAddIn
                         pattern.Interval = @event.Interval;
                         pattern.MonthOfYear = @event.MonthOfYear;
                         pattern.DayOfMonth = @event.DayOfMonth;
+                        break;
+                    case rdoRecurrenceType.olRecursYearNth:
+                        pattern.Interval = @event.Interval;
+                        pattern.Instance = @event.Instance;
+                        pattern.DayOfWeekMask = @event.DayOfWeekMask;
+                        pattern.MonthOfYear = @event.MonthOfYear;
                         break;
                 }
 
@@ -846,6 +858,7 @@ namespace CrmSynchAddIn
                             {
                                 Logger.GetInstance().Info(Class + "GetEventByCallBackID", "deleting duplicate event {0} ({1})", appt.Subject, appt.Start);
                                 appt.Delete();
+                                Utils.DisposeObject(appt);
                             }
                         }
 
@@ -916,9 +929,10 @@ namespace CrmSynchAddIn
 
                 var session = Utils.GetRdoSession();
                 var appt = (RDOAppointmentItem)session.GetMessageFromID(entryId, Folder.StoreID);
-                return appt == null
-                    ? null
-                    : appt.ToEvent(false);
+                if (appt == null) return null;
+                var @event = appt.ToEvent(false);
+                Utils.DisposeObject(appt);
+                return @event;
             }
             catch (Exception ex)
             {

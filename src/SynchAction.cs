@@ -218,6 +218,9 @@ namespace CrmSynchAddIn
                     {
                         alert = Resources.unknown_error + Environment.NewLine + Resources.try_later;
                     }
+                    _actionStatus.isSuccess = false;
+                    _actionStatus.isSuccessSpecified = true;
+                    _actionStatus.details = alert;
                     Utils.ShowAlert(alert, MessageBoxIcon.Exclamation);
                 }
                 catch (WebException except)
@@ -353,6 +356,9 @@ namespace CrmSynchAddIn
                     {
                         alert = Resources.unknown_error + Environment.NewLine + Resources.try_later;
                     }
+                    _actionStatus.isSuccess = false;
+                    _actionStatus.isSuccessSpecified = true;
+                    _actionStatus.details = alert;
                     Utils.ShowAlert(alert, MessageBoxIcon.Exclamation);
                 }
                 catch (WebException except)
@@ -471,6 +477,9 @@ namespace CrmSynchAddIn
                     {
                         alert = Resources.unknown_error + Environment.NewLine + Resources.try_later;
                     }
+                    _actionStatus.isSuccess = false;
+                    _actionStatus.isSuccessSpecified = true;
+                    _actionStatus.details = alert;
                     Utils.ShowAlert(alert, MessageBoxIcon.Exclamation);
                 }
                 catch (WebException except)
@@ -594,6 +603,9 @@ namespace CrmSynchAddIn
                     {
                         alert = Resources.unknown_error + Environment.NewLine + Resources.try_later;
                     }
+                    _actionStatus.isSuccess = false;
+                    _actionStatus.isSuccessSpecified = true;
+                    _actionStatus.details = alert;
                     Utils.ShowAlert(alert, MessageBoxIcon.Exclamation);
                 }
                 catch (WebException except)
@@ -734,6 +746,9 @@ namespace CrmSynchAddIn
                     var reg = new Regex(".SoapException:([\\S\\s]+?)\\n", RegexOptions.IgnoreCase | RegexOptions.Singleline);
                     message = reg.Match(except.Message).Groups[1].Value;
                 }
+                _actionStatus.isSuccess = false;
+                _actionStatus.isSuccessSpecified = true;
+                _actionStatus.details = message;
                 return message;
             }
             catch (WebException except)
@@ -786,9 +801,10 @@ namespace CrmSynchAddIn
         internal void LogMessage(object arg)
         {
             // Any argument that is not a Message, including null, returns at once without touching
-            // _actionStatus or InProcess.
+            // _actionStatus or InProcess. InProcess is set for the call and cleared at its end.
             if (!(arg is Message)) return;
             var message = (Message)arg;
+            InProcess = true;
             try
             {
                 if (!Authenticated)
@@ -857,7 +873,7 @@ namespace CrmSynchAddIn
                                 }
                                 else
                                 {
-                                    _logger.Warning("SynchAction.LogMessage", "quit uploading '{0}' attachment to {1} after {2} bytes", message.Subject, attach.FileName, offset);
+                                    _logger.Warning("SynchAction.LogMessage", "quit uploading '{0}' attachment to {1} after {2} bytes", attach.FileName, message.Subject, offset);
                                     // A refused chunk ends this attachment only. The outer loop
                                     // goes on with the next attachment, and _actionStatus keeps
                                     // the success it already holds.
@@ -908,6 +924,9 @@ namespace CrmSynchAddIn
                     {
                         alert = string.Format("{0}{1}{2}", Resources.unknown_error, Environment.NewLine, Resources.try_later);
                     }
+                    _actionStatus.isSuccess = false;
+                    _actionStatus.isSuccessSpecified = true;
+                    _actionStatus.details = alert;
                     Utils.ShowAlert(alert, MessageBoxIcon.Exclamation);
                 }
                 catch (WebException except)
@@ -974,6 +993,10 @@ namespace CrmSynchAddIn
                 _actionStatus.isSuccessSpecified = true;
                 _actionStatus.details = e.Message;
             }
+            finally
+            {
+                CleanupProcess();
+            }
         }
 
         /// <summary>
@@ -1006,7 +1029,8 @@ namespace CrmSynchAddIn
             }
             finally
             {
-                _svcCrm.Dispose();
+                // _svcCrm is null when InitWS failed.
+                if (_svcCrm != null) _svcCrm.Dispose();
                 _svcCrm = null;
             }
             _logger.Verbose("SynchAction.CleanupSessionWS", "session cleanup complete");

@@ -1102,20 +1102,20 @@ namespace CrmSynchAddIn.Utilities
                         case 2:
                         case 3:
                         case 4:
-                            var newDOW = fDate.DayOfWeek;
-                            increment = GetNextDayIncrement(pattern.DayOfWeekMask, (int)newDOW);
-                            // For example, mask 2 (Monday) with a month starting on Wednesday (3)
-                            // gives an increment of 7-3=4 to the following Sunday, not the Monday.
-                            // The nth instance is then 7*(n-1) days after that.
+                            // The first day of the month on a masked weekday, for example the
+                            // Monday after a month starting on Wednesday. The nth instance is then
+                            // 7*(n-1) days after that.
+                            increment = 0;
+                            while (increment < 6 && (pattern.DayOfWeekMask & (1 << (int)fDate.AddDays(increment).DayOfWeek)) == 0) increment++;
                             return fDate.AddDays(increment).AddDays(7 * (pattern.Instance - 1));
 
                         case 5:
                             // Instance 5 means "last". It counts from the last day of the month
-                            // and steps back into that month.
+                            // and steps back to a masked weekday in that month.
                             var nDate = fDate.AddMonths(1).AddDays(-1);
-                            newDOW = nDate.DayOfWeek;
-                            increment = GetNextDayIncrement(pattern.DayOfWeekMask, (int)newDOW);
-                            return nDate.AddDays(increment < 7 ? increment - 7 : 0);
+                            increment = 0;
+                            while (increment > -6 && (pattern.DayOfWeekMask & (1 << (int)nDate.AddDays(increment).DayOfWeek)) == 0) increment--;
+                            return nDate.AddDays(increment);
                     }
                     break;
 

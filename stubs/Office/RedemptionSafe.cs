@@ -176,6 +176,7 @@ namespace Redemption
     {
         private readonly MessageView _v;
         internal SafeRecipients(MessageView v) { _v = v; }
+        public int Count { get { return _v.Recipients.Count; } }
 
         /// <summary>1-based.</summary>
         public SafeRecipient Item(object Index)

@@ -1,7 +1,9 @@
 using System;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Text.RegularExpressions;
+using System.Threading;
 using System.Xml.Linq;
 using CrmSynchAddIn.com.ralvonex.outlook;
 using CrmSynchAddIn.Forms;
@@ -52,10 +54,20 @@ namespace CrmSynchAddIn.Tests
                           Named("CRMTools.ContactID", "0x0003", 5) +
                           (stampSeconds == null ? "" : Named("CRMTools.LastModified", "0x0040", Utc(anchor.AddSeconds(stampSeconds.Value)))) +
                           "</item>";
-            using (new AddInHost(mailbox: Mailbox("Contacts", contact)))
+            // On a day-first locale the anchor's date is not read with day and month swapped.
+            var culture = Thread.CurrentThread.CurrentCulture;
+            Thread.CurrentThread.CurrentCulture = new CultureInfo("en-GB");
+            try
             {
-                var found = new OutContact().GetOLContacts(anchor, false);
-                Assert.Equal(changed ? new[] { "Ann" } : new string[0], found.Select(c => c.FirstName));
+                using (new AddInHost(mailbox: Mailbox("Contacts", contact)))
+                {
+                    var found = new OutContact().GetOLContacts(anchor, false);
+                    Assert.Equal(changed ? new[] { "Ann" } : new string[0], found.Select(c => c.FirstName));
+                }
+            }
+            finally
+            {
+                Thread.CurrentThread.CurrentCulture = culture;
             }
         }
 
@@ -180,6 +192,8 @@ namespace CrmSynchAddIn.Tests
         [InlineData("<msgs><msg ID='5' Type='Contact'/></msgs>", "<msgs><msg ContactID='5'/><msg ID='9' Type='Appointment'/></msgs>", "5:Contact 9:Appointment")]
         // duplicates on disk of a profile entry are removed
         [InlineData("<msgs><msg ID='5' Type='Contact'/><msg ContactID='5' MessageType='Contact'/></msgs>", "<msgs><msg ID='5' Type='Contact'/></msgs>", "5:Contact")]
+        // an unreadable disk queue is replaced by the profile's, without its duplicates
+        [InlineData("not xml", "<msgs><msg ID='5' Type='Contact'/><msg ContactID='5' MessageType='Contact'/><msg ID='5' Type='Appointment'/></msgs>", "5:Contact 5:Appointment")]
         public void DeleteQueueFromTheProfileIsMergedIntoTheDiskQueue(string disk, string profile, string merged)
         {
             using (var host = new AddInHost())

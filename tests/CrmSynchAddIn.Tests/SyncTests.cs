@@ -165,7 +165,21 @@ namespace CrmSynchAddIn.Tests
                 using (new ModalAnswer(form => ModalAnswer.Press(form, form is InitForm ? "Cancel" : "Yes")))
                     log = ClickSynch(host);
                 Assert.DoesNotContain("Contact Synch complete", log);
-                using (new ModalAnswer(Choose("Smith, John", "Private, Peter")))
+                // Next with nothing chosen and Cancel on "Continue anyway?" go back to the choice.
+                var choose = Choose("Smith, John", "Private, Peter");
+                using (new ModalAnswer(form =>
+                {
+                    if (form is InitForm)
+                    {
+                        ModalAnswer.Press(form, "Next >");
+                        ModalAnswer.Press(form, "Next >");
+                        ModalAnswer.Press(form, "< Back");
+                    }
+                    if (!(form is InitForm) && form.Controls.OfType<Button>().Any(b => b.Text.Replace("&", "") == "Cancel"))
+                        ModalAnswer.Press(form, "Cancel");
+                    else
+                        choose(form);
+                }))
                     log = ClickSynch(host);
                 Assert.Contains("Found 2 selected Outlook contacts for initial synch", log);
 
@@ -208,16 +222,24 @@ namespace CrmSynchAddIn.Tests
             int start = store.IndexOf("<item", store.IndexOf("Dentist") - 200), end = store.IndexOf("</item>", start) + 7;
             var dentist = store.Substring(start, end - start).Replace("<prop tag=\"0x00360003\">0</prop>",
                 "<prop tag=\"0x00360003\">0</prop><prop guid=\"{00020329-0000-0000-C000-000000000046}\" name=\"CRMTools.CallBackID\" type=\"0x0003\">70001</prop>");
+            // A monthly series on the second Monday, starting on next month's.
+            var month = new DateTime(DateTime.Today.Year, DateTime.Today.Month, 1).AddMonths(1);
+            var days = (month.AddDays(((int)DayOfWeek.Monday - (int)month.DayOfWeek + 7) % 7 + 7) - DateTime.Today).Days;
+            var board = "<item messageClass=\"IPM.Appointment\"><prop tag=\"0x0037001F\">Board meeting</prop><prop tag=\"0x00360003\">0</prop>" +
+                        "<prop guid=\"{00062002-0000-0000-C000-000000000046}\" lid=\"0x820D\" type=\"0x0040\">today+" + days + "T09:00</prop>" +
+                        "<prop guid=\"{00062002-0000-0000-C000-000000000046}\" lid=\"0x820E\" type=\"0x0040\">today+" + days + "T10:00</prop>" +
+                        "<prop guid=\"{00062002-0000-0000-C000-000000000046}\" lid=\"0x8223\" type=\"0x000B\">true</prop>" +
+                        "<recurrence type=\"3\" interval=\"1\" instance=\"2\" dayOfWeekMask=\"2\" patternStartDate=\"today+" + days + "\"/></item>";
             var mailbox = Path.Combine(AddInHost.WorkDir, "calendar-dupes.xml");
-            File.WriteAllText(mailbox, store.Substring(0, start) + dentist + dentist + store.Substring(end));
+            File.WriteAllText(mailbox, store.Substring(0, start) + dentist + dentist + board + store.Substring(end));
             using (var host = LoggedInHost(mailbox))
             {
                 Globals.SyncCalendar = true;
                 var log = ClickSynch(host);
-                Assert.Contains("Found 3 new or changed Outlook Appointments", log);
+                Assert.Contains("Found 4 new or changed Outlook Appointments", log);
                 Assert.Contains(Properties.Resources.synchronizing_calendar, Notifications);
                 var appts = host.Folder(OlDefaultFolders.olFolderCalendar).Items.Cast<object>().OfType<AppointmentItem>().ToList();
-                Assert.Equal(new[] { "Dentist", "Project kickoff", "Weekly team meeting" }, appts.Select(a => a.Subject).OrderBy(n => n));
+                Assert.Equal(new[] { "Board meeting", "Dentist", "Project kickoff", "Weekly team meeting" }, appts.Select(a => a.Subject).OrderBy(n => n));
                 var ids = appts.ToDictionary(a => a.Subject, a => a.CallBackId());
                 Assert.Contains("<EventLocation>Dr. Brown</EventLocation>", ServerFile("events", ids["Dentist"]));
                 var weekly = ServerFile("events", ids["Weekly team meeting"]);
@@ -225,16 +247,25 @@ namespace CrmSynchAddIn.Tests
                 // the occurrence moved to 14:00-14:30 (local) on its day
                 var moved = DateTime.Today.AddDays(10).AddHours(14).ToUniversalTime();
                 Assert.Contains(string.Format("<ExceptionMap>{0:yyyy-MM-ddTHH:mm}:00.000Z|{1:yyyy-MM-ddTHH:mm}:00.000Z</ExceptionMap>", moved, moved.AddMinutes(30)), weekly);
+                // every second Monday of the year after the first one
+                var occurrences = System.Text.RegularExpressions.Regex.Match(ServerFile("events", ids["Board meeting"]), "<OccurrenceMap>(.*)</OccurrenceMap>").Groups[1].Value;
+                Assert.InRange(occurrences.Split(new[] { "[]" }, StringSplitOptions.None).Length, 11, 12);
 
                 // Server changes come back; nothing changed in Outlook, so nothing is sent.
                 EditServerFile("events", ids["Weekly team meeting"], "Meeting room 2", "Room 9");
                 EditServerFile("events", ids["Project kickoff"], "<DeleteDate>0001-01-01T00:00:00</DeleteDate>", "<DeleteDate>2026-01-01T00:00:00</DeleteDate>");
+                // the second Monday of May, every year
+                EditServerFile("events", ids["Board meeting"], "<RecurrenceType>3</RecurrenceType>", "<RecurrenceType>6</RecurrenceType>");
+                EditServerFile("events", ids["Board meeting"], "<MonthOfYear>0</MonthOfYear>", "<MonthOfYear>5</MonthOfYear>");
                 log = ClickSynch(host);
                 Assert.Contains("Found 0 changed Outlook Appointments", log);
                 Assert.Null(Item<AppointmentItem>(host, OlDefaultFolders.olFolderCalendar, a => a.Subject == "Project kickoff"));
                 var series = Item<AppointmentItem>(host, OlDefaultFolders.olFolderCalendar, a => a.Subject == "Weekly team meeting");
                 Assert.Equal("Room 9", series.Location);
                 Assert.Equal(1, series.GetRecurrencePattern().Exceptions.Count);
+                var yearly = Item<AppointmentItem>(host, OlDefaultFolders.olFolderCalendar, a => a.Subject == "Board meeting").GetRecurrencePattern();
+                Assert.Equal(new object[] { OlRecurrenceType.olRecursYearNth, 2, (OlDaysOfWeek)2, 5 },
+                             new object[] { yearly.RecurrenceType, yearly.Instance, yearly.DayOfWeekMask, yearly.MonthOfYear });
             }
         }
 
@@ -311,6 +342,7 @@ namespace CrmSynchAddIn.Tests
             {
                 Assert.True((bool)AddInHost.Get(host.Connect, "FirstRun"));
                 string log;
+                bool okWhileLoggingIn = true;
                 using (new ModalAnswer(form =>
                 {
                     var login = form as LoginForm;
@@ -320,8 +352,12 @@ namespace CrmSynchAddIn.Tests
                         login.txtPassword.Text = "secret";
                     }
                     ModalAnswer.Press(form, "OK");
+                    if (login != null)
+                        okWhileLoggingIn = login.btnOK.Enabled;
                 }))
                     log = TimerTick(host);
+                // A second OK while the login is on its way cannot start another one.
+                Assert.False(okWhileLoggingIn);
                 Assert.True(Globals.SyncCalendar && Globals.SyncRecurring && Globals.AutoSync);
                 Assert.Equal((int)Globals.Interval.Hourly, Globals.AutoSyncInterval);
                 Assert.Contains("Calendar Sync complete", log);
