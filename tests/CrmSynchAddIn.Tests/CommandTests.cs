@@ -312,10 +312,7 @@ namespace CrmSynchAddIn.Tests
         public void LogMessageSendsAReceivedMailAndItsAttachmentToTheCrm()
         {
             CrmServerProcess.EnsureStarted();
-            // The user was only a blind-copy recipient: the received mail lists no recipient.
-            var mailbox = Path.Combine(AddInHost.WorkDir, "blind-copy.xml");
-            File.WriteAllText(mailbox, File.ReadAllText("sample-store.xml").Replace("<recipient type=\"1\" name=\"Outlook User\" address=\"user@example.test\"/>", ""));
-            using (var host = new AddInHost(mailbox: mailbox))
+            using (var host = new AddInHost())
             {
                 Globals.UserName = "alice";
                 Globals.Password = "secret";

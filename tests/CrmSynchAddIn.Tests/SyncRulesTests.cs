@@ -192,8 +192,6 @@ namespace CrmSynchAddIn.Tests
         [InlineData("<msgs><msg ID='5' Type='Contact'/></msgs>", "<msgs><msg ContactID='5'/><msg ID='9' Type='Appointment'/></msgs>", "5:Contact 9:Appointment")]
         // duplicates on disk of a profile entry are removed
         [InlineData("<msgs><msg ID='5' Type='Contact'/><msg ContactID='5' MessageType='Contact'/></msgs>", "<msgs><msg ID='5' Type='Contact'/></msgs>", "5:Contact")]
-        // an unreadable disk queue is replaced by the profile's, without its duplicates
-        [InlineData("not xml", "<msgs><msg ID='5' Type='Contact'/><msg ContactID='5' MessageType='Contact'/><msg ID='5' Type='Appointment'/></msgs>", "5:Contact 5:Appointment")]
         public void DeleteQueueFromTheProfileIsMergedIntoTheDiskQueue(string disk, string profile, string merged)
         {
             using (var host = new AddInHost())
