@@ -118,6 +118,23 @@ namespace CrmSynchAddIn.Tests
             }
         }
 
+        /// <summary>A contact left on the private side of the first-sync wizard is made Private, whatever its server id.</summary>
+        [Fact]
+        public void ContactLeftOnThePrivateSideIsPrivateWhateverItsServerId()
+        {
+            var mailbox = Path.Combine(AddInHost.WorkDir, Guid.NewGuid().ToString("N") + "-mailbox.xml");
+            File.WriteAllText(mailbox, File.ReadAllText("sample-store.xml").Replace("<prop tag=\"0x0037001F\">Mary Jones</prop>",
+                "<prop tag=\"0x0037001F\">Mary Jones</prop>" + Named("CRMTools.ContactID", "0x0003", 2)));
+            using (var host = SyncTests.LoggedInHost(mailbox))
+            {
+                Globals.SyncContacts = true;
+                using (new ModalAnswer(SyncTests.Choose("Smith, John")))
+                    SyncTests.ClickSynch(host);
+                var mary = SyncTests.Item<ContactItem>(host, OlDefaultFolders.olFolderContacts, c => c.FirstName == "Mary");
+                Assert.Equal(2, Convert.ToInt32(mary.PropertyAccessor.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x00360003")));
+            }
+        }
+
         [Theory]
         [InlineData(ServerAction.Delete, true, 0, "John")]    // (as None) server deletions leave Outlook contacts alone
         [InlineData(ServerAction.Insert, true, 77, "John")]   // only the server id is written

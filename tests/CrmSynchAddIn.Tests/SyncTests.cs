@@ -131,7 +131,7 @@ namespace CrmSynchAddIn.Tests
         }
 
         /// <summary>The InitForm wizard: Next, move the named rows to the synchronized side, Next.</summary>
-        private static Action<Form> Choose(params string[] names)
+        internal static Action<Form> Choose(params string[] names)
         {
             return form =>
             {
