@@ -36,7 +36,6 @@ Namespace CrmSynchAddIn.RijndaelManaged_Encryption
             ' 16 bytes and Key 16, 24 or 32 bytes; any other size throws in CreateEncryptor and
             ' ends in the Catch below.
             Dim rij_alg As RijndaelManaged = New RijndaelManaged()
-            Dim ascEnc As New ASCIIEncoding
             Dim strFxName As String
             Dim b() As Byte
             Dim EncIn() As Byte
@@ -90,7 +89,6 @@ Namespace CrmSynchAddIn.RijndaelManaged_Encryption
             ) As Byte()
 
             Dim rij_alg As RijndaelManaged = New RijndaelManaged()
-            Dim ascEnc As New ASCIIEncoding
             Dim b() As Byte
             Dim strFxName As String
             Dim EncryptedBytes As Byte() = Nothing
@@ -134,7 +132,6 @@ Namespace CrmSynchAddIn.RijndaelManaged_Encryption
         ) As String
 
             Dim rij_alg As RijndaelManaged = New RijndaelManaged()
-            Dim ascEnc As New ASCIIEncoding
             Dim EnBin() As Byte
             Dim strFxName As String
             Dim toSplit() As Byte
