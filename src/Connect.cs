@@ -1967,7 +1967,7 @@ namespace CrmSynchAddIn
                 RDOItems msgs = folder.HiddenItems;
                 msgs.Sort("LastModificationTime", true);
 
-                RDOMail item = msgs.Find(String.Format("Messageclass = '{0}'", "IPM.Note.CRMTools.FolderSynch"));
+                RDOMail item = msgs.Find(String.Format("MessageClass = '{0}'", "IPM.Note.CRMTools.FolderSynch"));
                 if (item != null) return item;
                 
                 if (create)

@@ -40,7 +40,7 @@ namespace CrmSynchAddIn
         public const string TRACE_LOG = "CrmSynch.log";
         public const string CRM_USER_KEY    = "Software\\TorbeRex\\Outlook";
         public const string CRM_HIDDEN_SUBJECT    = "TorbeRexs.FolderSynch";
-        public const string CRM_HIDDEN_MSG_class = "IPM.Note.TorbeRexs.FolderSynch";
+        public const string CRM_HIDDEN_MSG_CLASS = "IPM.Note.TorbeRexs.FolderSynch";
         
         /// <summary>
         /// This GUID is also embedded in every DASL_* named-property URL below, so changing it here
@@ -211,7 +211,7 @@ namespace CrmSynchAddIn
         public const int PR_BODY = 0x1000001e;
         public const int PR_LAST_MODIFICATION_TIME = 0x30080040;
         public const int PR_SENSITIVITY = 0x00360003;
-        public const int PR_MESSAGE_class = 0x001A001E;
+        public const int PR_MESSAGE_CLASS = 0x001A001E;
 
         // MAPI constants
         public const int PT_STRING8 = 0x001E;

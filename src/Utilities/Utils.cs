@@ -53,7 +53,7 @@ namespace CrmSynchAddIn.Utilities
         public const int PR_LAST_MODIFICATION_TIME = Globals.PR_LAST_MODIFICATION_TIME;
         public const int PR_SENSITIVITY = Globals.PR_SENSITIVITY;
         public const int PR_SUBJECT = Globals.PR_SUBJECT;
-        public const int PR_MESSAGE_CLASS = Globals.PR_MESSAGE_class;
+        public const int PR_MESSAGE_CLASS = Globals.PR_MESSAGE_CLASS;
 
         // DASL names of the CRM named properties on a contact
         public const string CrmContactIdFreeMapiProp = "http://schemas.microsoft.com/mapi/string/{00020329-0000-0000-C000-000000000046}/CRMTools.ContactID";
