@@ -150,7 +150,7 @@ namespace CrmSynchAddIn
 
         private static void TruncateFile (string path)
         {
-            const long maxFileSize = 1024 * 1024; //1 mega
+            const long maxFileSize = Globals.LOG_MAX; //1 mega
             // Bytes over the limit, e.g. 1,100,000 - 1,048,576 = 51,424 to drop from the start.
             var charsToTrim = new FileInfo (path).Length - maxFileSize;
             if (charsToTrim <= 0)
