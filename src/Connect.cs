@@ -600,16 +600,16 @@ namespace CrmSynchAddIn
 
                 _logger.Verbose(Class+ "GetSynchProfile", "retrieved profile message");
 
-                int pid0100 = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", 0x457) |
+                int pidUserName = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", Globals.CRM_EMAIL) |
                               (int)MAPITags.PT_BINARY;
-                int pid0200 = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", 0x458) |
+                int pidPassword = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", Globals.CRM_PWD) |
                               (int)MAPITags.PT_BINARY;
-                int pid0501 = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", 0x460) |
+                int pidDeleteQueue = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", Globals.CRM_DELETE_CACHE) |
                               (int)MAPITags.PT_STRING8;
                 var enc = new Encrypter();
                 _logger.Verbose(Class + "GetSynchProfile", "retrieved encrypter");
 
-                byte[] blob = Utils.GetBinaryProp(profileMsg.Fields[pid0100]);
+                byte[] blob = Utils.GetBinaryProp(profileMsg.Fields[pidUserName]);
                 if (blob == null || blob.Length == 0)
                 {
                     _logger.Verbose(Class + "GetSynchProfile", "no value for email");
@@ -622,7 +622,7 @@ namespace CrmSynchAddIn
                     Globals.UserName = enc.DecryptB(blob, Globals.Key, Globals.IV);
                 }
               
-                blob = Utils.GetBinaryProp(profileMsg.Fields[pid0200]);
+                blob = Utils.GetBinaryProp(profileMsg.Fields[pidPassword]);
                 if (blob == null || blob.Length == 0)
                 {
                     _logger.Verbose(Class + "GetSynchProfile", "no value for pwd");
@@ -637,7 +637,7 @@ namespace CrmSynchAddIn
                 // stop the settings below from loading. It falls back to an empty queue.
                 try
                 {
-                    _profileQ = Convert.ToString(profileMsg.Fields[pid0501]);
+                    _profileQ = Convert.ToString(profileMsg.Fields[pidDeleteQueue]);
                 }
                 catch
                 {
@@ -646,40 +646,40 @@ namespace CrmSynchAddIn
 
                 _logger.Verbose(Class + "GetSynchProfile", "attempting to read config");
 
-                int pid0300 = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", 0x462) |
+                int pidSyncContacts = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", Globals.CRM_CONTACT_SYNCH) |
                               (int)MAPITags.PT_BOOLEAN;
-                int pid0700 = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", 0x465) |
+                int pidCreateContacts = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", Globals.CRM_CONTACT_CREATE) |
                               (int)MAPITags.PT_BOOLEAN;
-                int pid0400 = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", 0x463) |
+                int pidSyncCalendar = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", Globals.CRM_CALENDAR_SYNCH) |
                               (int)MAPITags.PT_BOOLEAN;
-                int pid0800 = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", 0x466) |
+                int pidSyncRecurring = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", Globals.CRM_CALENDAR_RECUR) |
                               (int)MAPITags.PT_BOOLEAN;
-                int pid0600 = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", 0x461) |
+                int pidAutoSync = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", Globals.CRM_AUTO_SYNCH) |
                               (int)MAPITags.PT_BOOLEAN;
-                int pid0601 = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", 0x464) |
+                int pidAutoSyncInterval = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", Globals.CRM_SYNCH_INTERVAL) |
                               (int)MAPITags.PT_I2;
-                int pidNext = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", 0x459) |
+                int pidNext = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", Globals.CRM_NEXT_SYNCH) |
                               (int)MAPITags.PT_SYSTIME;
 
                 // This one comes from a different property set and is looked up by string name,
                 // the same way SetLastUpdateCheck writes it.
-                int pidLastUdate = profileMsg.GetIDsFromNames("{00020329-0000-0000-C000-000000000046}",
+                int pidLastUpdateCheck = profileMsg.GetIDsFromNames("{00020329-0000-0000-C000-000000000046}",
                                                               "CRMTools.LastUpdateCheck") |
                                    (int)MAPITags.PT_SYSTIME;
                 
                 // Convert.ToBoolean(null) returns false, so a flag that comes back null reads as
                 // off.
-                Globals.SyncContacts = Convert.ToBoolean(profileMsg.Fields[pid0300]);
-                Globals.CreateContacts = Convert.ToBoolean(profileMsg.Fields[pid0700]);
-                Globals.SyncCalendar = Convert.ToBoolean(profileMsg.Fields[pid0400]);
-                Globals.SyncRecurring = Convert.ToBoolean(profileMsg.Fields[pid0800]);
-                Globals.AutoSync = Convert.ToBoolean(profileMsg.Fields[pid0600]);
+                Globals.SyncContacts = Convert.ToBoolean(profileMsg.Fields[pidSyncContacts]);
+                Globals.CreateContacts = Convert.ToBoolean(profileMsg.Fields[pidCreateContacts]);
+                Globals.SyncCalendar = Convert.ToBoolean(profileMsg.Fields[pidSyncCalendar]);
+                Globals.SyncRecurring = Convert.ToBoolean(profileMsg.Fields[pidSyncRecurring]);
+                Globals.AutoSync = Convert.ToBoolean(profileMsg.Fields[pidAutoSync]);
                 // Interval and next date are loaded only when auto-sync is on; otherwise the
                 // previous Globals values stay. Dates are stored in UTC and converted to local
                 // time here.
                 if (Globals.AutoSync)
                 {
-                    Globals.AutoSyncInterval = Convert.ToInt32(profileMsg.Fields[pid0601]);
+                    Globals.AutoSyncInterval = Convert.ToInt32(profileMsg.Fields[pidAutoSyncInterval]);
                     Globals.NextSyncDate = (profileMsg.Fields[pidNext] == null)
                                                ? DateTime.MinValue
                                                : Convert.ToDateTime(profileMsg.Fields[pidNext]).ToLocalTime();
@@ -687,9 +687,9 @@ namespace CrmSynchAddIn
 
                 // A missing value reads as MinValue, whose date never equals today, so the first
                 // timer tick after that runs an update check.
-                _lastUpdateCheck = (profileMsg.Fields[pidLastUdate] == null)
+                _lastUpdateCheck = (profileMsg.Fields[pidLastUpdateCheck] == null)
                                                ? DateTime.MinValue
-                                               : Convert.ToDateTime(profileMsg.Fields[pidLastUdate]).ToLocalTime();
+                                               : Convert.ToDateTime(profileMsg.Fields[pidLastUpdateCheck]).ToLocalTime();
 
                 // Only the lengths of the credentials are logged, not their values.
                 _logger.Verbose(Class+ "GetSynchProfile",
@@ -733,18 +733,18 @@ namespace CrmSynchAddIn
                     return;
                 }
 
-                int pid0100 = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", 0x457) |
+                int pidUserName = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", Globals.CRM_EMAIL) |
                               (int)MAPITags.PT_BINARY;
-                int pid0200 = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", 0x458) |
+                int pidPassword = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", Globals.CRM_PWD) |
                               (int)MAPITags.PT_BINARY;
-                int pid0501 = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", 0x460) |
+                int pidDeleteQueue = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", Globals.CRM_DELETE_CACHE) |
                               (int)MAPITags.PT_STRING8;
                 var enc = new Encrypter();
 
                 // Both values are stored as binary and must be decrypted with the same Globals.Key
                 // and Globals.IV.
-                profileMsg.Fields[pid0100] = enc.EncryptB(Globals.UserName, Globals.Key, Globals.IV);
-                profileMsg.Fields[pid0200] = enc.EncryptB(Globals.Password, Globals.Key, Globals.IV);
+                profileMsg.Fields[pidUserName] = enc.EncryptB(Globals.UserName, Globals.Key, Globals.IV);
+                profileMsg.Fields[pidPassword] = enc.EncryptB(Globals.Password, Globals.Key, Globals.IV);
 
                 // A disk queue that cannot be parsed is deleted after the failure is logged. The
                 // queue copy already in the profile message is left as it was.
@@ -755,7 +755,7 @@ namespace CrmSynchAddIn
                     try
                     {
                         doc.Load(_deleteXmlPath);
-                        profileMsg.Fields[pid0501] = doc.OuterXml;
+                        profileMsg.Fields[pidDeleteQueue] = doc.OuterXml;
                     }
                     catch (Exception ex)
                     {
@@ -782,10 +782,8 @@ namespace CrmSynchAddIn
         #endregion
         #region SaveConfigSettings
         /// <summary>
-        /// Persists the sync options. pid0500 and pid0501 here use the same ids that
-        /// GetSynchProfile reads as pid0600 and pid0601, even though the local names differ;
-        /// pid0501 in SetSynchProfile is a different property. The interval is written only when
-        /// auto-sync is on, which matches the reader.
+        /// Persists the sync options. The interval is written only when auto-sync is on, which
+        /// matches the reader.
         /// </summary>
         private void SaveConfigSettings()
         {
@@ -799,27 +797,27 @@ namespace CrmSynchAddIn
                     return;
                 }
                 
-                int pid0300 = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", 0x462) |
+                int pidSyncContacts = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", Globals.CRM_CONTACT_SYNCH) |
                               (int)MAPITags.PT_BOOLEAN;
-                int pid0400 = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", 0x463) |
+                int pidSyncCalendar = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", Globals.CRM_CALENDAR_SYNCH) |
                               (int)MAPITags.PT_BOOLEAN;
-                int pid0500 = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", 0x461) |
+                int pidAutoSync = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", Globals.CRM_AUTO_SYNCH) |
                               (int)MAPITags.PT_BOOLEAN;
-                int pid0501 = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", 0x464) |
+                int pidAutoSyncInterval = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", Globals.CRM_SYNCH_INTERVAL) |
                               (int)MAPITags.PT_I2;
-                int pid0700 = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", 0x465) |
+                int pidCreateContacts = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", Globals.CRM_CONTACT_CREATE) |
                               (int)MAPITags.PT_BOOLEAN;
-                int pid0800 = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", 0x466) |
+                int pidSyncRecurring = profileMsg.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", Globals.CRM_CALENDAR_RECUR) |
                               (int)MAPITags.PT_BOOLEAN;
 
-                profileMsg.Fields[pid0300] = Globals.SyncContacts;
-                profileMsg.Fields[pid0700] = Globals.CreateContacts;
-                profileMsg.Fields[pid0400] = Globals.SyncCalendar;
-                profileMsg.Fields[pid0800] = Globals.SyncRecurring;
-                profileMsg.Fields[pid0500] = Globals.AutoSync;
+                profileMsg.Fields[pidSyncContacts] = Globals.SyncContacts;
+                profileMsg.Fields[pidCreateContacts] = Globals.CreateContacts;
+                profileMsg.Fields[pidSyncCalendar] = Globals.SyncCalendar;
+                profileMsg.Fields[pidSyncRecurring] = Globals.SyncRecurring;
+                profileMsg.Fields[pidAutoSync] = Globals.AutoSync;
                 if (Globals.AutoSync)
                 {
-                    profileMsg.Fields[pid0501] = Globals.AutoSyncInterval;
+                    profileMsg.Fields[pidAutoSyncInterval] = Globals.AutoSyncInterval;
                 }
 
                 profileMsg.Save();
@@ -2014,11 +2012,11 @@ namespace CrmSynchAddIn
                     (RestrictionProperty)filter.SetKind(RestrictionKind.RES_PROPERTY);
                 // The restriction keeps only rows whose value for this tag equals the sync message
                 // class string.
-                prop.ulPropTag = 0x001A001E;
+                prop.ulPropTag = Utils.PR_MESSAGE_CLASS;
                 prop.relop = PropsRelop.RELOP_EQ;
                 prop.lpProp = "IPM.Note.CRMTools.FolderSynch";
 
-                mapiItems.Sort(0x30080040, true);
+                mapiItems.Sort(Utils.PR_LAST_MODIFICATION_TIME, true);
                 if (filter.FindFirst(true))
                 {
                     do
@@ -2086,7 +2084,7 @@ namespace CrmSynchAddIn
                     int pidInit = (hiddenSyncMsg.GetIDsFromNames("{00020329-0000-0000-C000-000000000046}",
                                                                "CRMTools.Init") |
                                   (int) MAPITags.PT_BOOLEAN);
-                    int pidDater = (hiddenSyncMsg.GetIDsFromNames("{00020329-0000-0000-C000-000000000046}",
+                    int pidLastSynch = (hiddenSyncMsg.GetIDsFromNames("{00020329-0000-0000-C000-000000000046}",
                                                                "CRMTools.LastSynchDate") |
                                   (int)MAPITags.PT_SYSTIME);
                     hiddenSyncMsg.Fields[pidInit] = init;
@@ -2095,12 +2093,12 @@ namespace CrmSynchAddIn
                         _logger.Info( Class + "SetFolderSynchDate","setting LastSync for {0} to {1} UTC",
                                                      folThis.Name, lastSync);
 
-                        hiddenSyncMsg.Fields[pidDater] = lastSync;
+                        hiddenSyncMsg.Fields[pidLastSynch] = lastSync;
                     }
                     else
                     {
                         _logger.Info(Class + "SetFolderSynchDate", "clearing LastSync for " + folThis.Name);
-                        hiddenSyncMsg.Fields[pidDater] = null;
+                        hiddenSyncMsg.Fields[pidLastSynch] = null;
                     }
                     hiddenSyncMsg.Save();
                 }
@@ -2295,9 +2293,9 @@ namespace CrmSynchAddIn
                 if (item == null) return;
                 
                 //get Property Ids for saving
-                int pidNext = item.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", 0x459) | (int)MAPITags.PT_SYSTIME;
+                int pidNext = item.GetIDsFromNames("{235F87E5-3C80-488c-96BD-AE7D2CF4EB84}", Globals.CRM_NEXT_SYNCH) | (int)MAPITags.PT_SYSTIME;
                 
-                item.Fields[pidNext] = ((DateTime)next.ToUniversalTime());
+                item.Fields[pidNext] = next.ToUniversalTime();
                 item.Save();
             }
             catch (Exception ex)
