@@ -246,8 +246,7 @@ namespace CrmSynchAddIn
             // Runs on every Startup pass. An add-in with that ProgId that is connected is only
             // disconnected; one that is already disconnected is uninstalled silently through
             // msiexec.
-            Microsoft.Office.Core.COMAddIns doCOMAddIns = _outlookApp.COMAddIns;
-            foreach (Microsoft.Office.Core.COMAddIn addin in doCOMAddIns)
+            foreach (Microsoft.Office.Core.COMAddIn addin in _outlookApp.COMAddIns)
             {
                 if (addin.ProgId != "CRMEmail.Connect") continue;
                 
@@ -441,8 +440,7 @@ namespace CrmSynchAddIn
                 var contactItem = item as ContactItem;
                 if (contactItem != null)
                 {
-                    var doContact = contactItem;                    
-                    int id = doContact.ContactID();
+                    int id = contactItem.ContactID();
                     if (id != 0)
                     {
                         AddToDeleteCache(id, "Contact");
@@ -483,7 +481,6 @@ namespace CrmSynchAddIn
         private byte[] GetLocalKey()
         {
             var localkey = new byte[16];
-            string cModule = Class + "GetLocalKey";
             
             MAPIFolder fldInbox = _outlookSession.GetDefaultFolder(OlDefaultFolders.olFolderInbox);
             string entryId = fldInbox.EntryID;
@@ -513,7 +510,6 @@ namespace CrmSynchAddIn
         private byte[] GetLocalIV()
         {
             var localiv = new byte[16];
-            string cModule = Class + "GetLocalIV";
 
             MAPIFolder fldInbox = _outlookSession.GetDefaultFolder(OlDefaultFolders.olFolderInbox);
             string entryId = fldInbox.EntryID;
@@ -541,7 +537,6 @@ namespace CrmSynchAddIn
         /// </summary>
         private void ShowTechSupport()
         {
-            string cModule = Class + "ShowTechSupport";
 
             var newItem = (MailItem)_outlookApp.CreateItem(OlItemType.olMailItem);
 
@@ -1332,12 +1327,11 @@ namespace CrmSynchAddIn
                     List<com.ralvonex.outlook.Contact> allContacts = outCnt.GetOLContacts(DateTime.MinValue, true);
 
                     ContactSelections = null;
-                    var cb = new SendOrPostCallback(GetContactSelections);
                     // This uses Send, not Post, because the selection dialog has to run on the UI
                     // thread and this thread must wait for it to close before reading
                     // ContactSelections. It needs Globals.SyncContext to have been set by
                     // InitSyncContext.
-                    Globals.SyncContext.Send(cb, allContacts);
+                    Globals.SyncContext.Send(GetContactSelections, allContacts);
 
                     if (UserCancelled)
                         return false;
@@ -1437,7 +1431,7 @@ namespace CrmSynchAddIn
                         }
 
                         changeListBuffer = SynchAction.Contacts;
-                        string userName = outCnt.GetContactFullName(changeListBuffer[0]);
+                        string contactName = outCnt.GetContactFullName(changeListBuffer[0]);
 
                         if (UserCancelled)
                         {
@@ -1446,7 +1440,7 @@ namespace CrmSynchAddIn
                         }
 
                         _logger.Verbose(Class + "SynchContacts",
-                                        "Server action on #{0} {1}: {2}", i + 1, userName,
+                                        "Server action on #{0} {1}: {2}", i + 1, contactName,
                                         changeListBuffer[0].Status.Action);
 
                         // Insert and the default branch do the same thing: anything other than
@@ -1459,13 +1453,13 @@ namespace CrmSynchAddIn
                                 break;
                             case (ServerAction.Insert):
                                 _logger.Info(Class + "SynchContacts",
-                                             "processing #{0} {1}: {2}", i + 1, userName,
+                                             "processing #{0} {1}: {2}", i + 1, contactName,
                                              changeListBuffer[0].Status.Action);
                                 outCnt.SynchContact(changeListBuffer[0], i);
                                 break;
                             default:
                                 _logger.Info(Class + "SynchContacts",
-                                             "processing #{0} {1}: {2}", i + 1, userName,
+                                             "processing #{0} {1}: {2}", i + 1, contactName,
                                              changeListBuffer[0].Status.Action);
                                 outCnt.SynchContact(changeListBuffer[0], i);
                                 break;
@@ -1665,8 +1659,6 @@ namespace CrmSynchAddIn
         /// </summary>
         private bool SynchCalendar()
         {
-            bool isInitialSynch = false;
-
             if (!Globals.SyncCalendar)
             {
                 _logger.Action("Calendar synch not enabled");
@@ -1718,8 +1710,7 @@ namespace CrmSynchAddIn
                     {
                         com.ralvonex.outlook.CallBackEvent eventChg = eventList[i];
 
-                        // Holds the event name and is used only in log lines.
-                        string startTime = eventChg.EventName;
+                        string eventName = eventChg.EventName;
                         _syncActionThread = new Thread(SynchAction.SendEvents);
                         eventBuffer[0] = eventChg;
                         SynchAction.Events = eventBuffer;
@@ -1746,7 +1737,7 @@ namespace CrmSynchAddIn
                             return false;
                         }
                         _logger.Verbose(Class + "SynchCalendar",
-                                        "Server action on #{0} {1}: {2}", i + 1, startTime,
+                                        "Server action on #{0} {1}: {2}", i + 1, eventName,
                                         eventBuffer[0].Status.Action);
 
                         switch (eventBuffer[0].Status.Action)
@@ -1756,7 +1747,7 @@ namespace CrmSynchAddIn
                                 break;
                             default:
                                 _logger.Info(Class + "SynchCalendar",
-                                             "processing #{0} {1}: {2}", i + 1, startTime,
+                                             "processing #{0} {1}: {2}", i + 1, eventName,
                                              eventBuffer[0].Status.Action);
                                 outApp.SynchEvent(eventBuffer[0], i);
                                 break;
@@ -2062,7 +2053,6 @@ namespace CrmSynchAddIn
         /// </summary>
         private void SetFolderSynchDate(MAPIFolder folThis, bool init, DateTime lastSync)
         {
-            bool deleteGroup = false;
             if (lastSync == DateTime.MinValue)
             {
                 RDOMail synch = GetHiddenSyncMsg(folThis);
@@ -2405,7 +2395,7 @@ namespace CrmSynchAddIn
              // disk file, once per session. _merged is set when the profile copy has been handled:
              // by the full path, or by becoming the disk file when there is none or it is
              // unreadable. A disk file with no root leaves _merged false and _profileQ as it was.
-             var addedToDisk = false;
+             var diskChanged = false;
 
             try
             {
@@ -2503,7 +2493,7 @@ namespace CrmSynchAddIn
                             diskNode.SetAttribute("ID", shareId);
                             diskNode.SetAttribute("Type", shareType);
                             diskRoot.AppendChild(diskNode);
-                            addedToDisk = true;
+                            diskChanged = true;
                         }
                         else if (diskNodes.Count > 1)
                         {
@@ -2528,15 +2518,13 @@ namespace CrmSynchAddIn
                                 if (xmlParent != null)
                                 {
                                     xmlParent.RemoveChild(xmlDisk);
-                                    // addedToDisk also flags removals, so the file is rewritten
-                                    // whenever anything changed.
-                                    addedToDisk = true;
+                                    diskChanged = true;
                                 }
                                 count--;
                             }
                         }
                     }
-                    if(addedToDisk)
+                    if(diskChanged)
                         diskQ.Save(_deleteXmlPath);
                 }
                 _merged = true;
