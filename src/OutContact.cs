@@ -95,15 +95,15 @@ namespace CrmSynchAddIn
             _prCrmLastSynchDate = (Folder.GetIDsFromNames("{00020329-0000-0000-C000-000000000046}", "CRMTools.LastSynchDate") | Utils.PT_TYPELIST.PT_SYSTIME);
             _prCrmLastModified = (Folder.GetIDsFromNames("{00020329-0000-0000-C000-000000000046}", "CRMTools.LastModified") | Utils.PT_TYPELIST.PT_SYSTIME);
             const string fGuid = "{00062004-0000-0000-C000-000000000046}";
-            var prBusinessAddress = (Folder.GetIDsFromNames(fGuid, 0x8045) | Utils.PT_TYPELIST.PT_TSTRING);
-            var prBusinessCity = (Folder.GetIDsFromNames(fGuid, 0x8046) | Utils.PT_TYPELIST.PT_TSTRING);
-            var prBusinessState = (Folder.GetIDsFromNames(fGuid, 0x8047) | Utils.PT_TYPELIST.PT_TSTRING);
-            var prBusinessZip = (Folder.GetIDsFromNames(fGuid, 0x8048) | Utils.PT_TYPELIST.PT_TSTRING);
-            var prBusinessCountry = (Folder.GetIDsFromNames(fGuid, 0x8049) | Utils.PT_TYPELIST.PT_TSTRING);
-            var prWebPage = (Folder.GetIDsFromNames(fGuid, 0x802B) | Utils.PT_TYPELIST.PT_TSTRING);
+            var prBusinessAddress = (Folder.GetIDsFromNames(fGuid, Globals.PR_Contact_Street) | Utils.PT_TYPELIST.PT_TSTRING);
+            var prBusinessCity = (Folder.GetIDsFromNames(fGuid, Globals.PR_Contact_City) | Utils.PT_TYPELIST.PT_TSTRING);
+            var prBusinessState = (Folder.GetIDsFromNames(fGuid, Globals.PR_Contact_State) | Utils.PT_TYPELIST.PT_TSTRING);
+            var prBusinessZip = (Folder.GetIDsFromNames(fGuid, Globals.PR_Contact_Zip) | Utils.PT_TYPELIST.PT_TSTRING);
+            var prBusinessCountry = (Folder.GetIDsFromNames(fGuid, Globals.PR_Contact_Country) | Utils.PT_TYPELIST.PT_TSTRING);
+            var prWebPage = (Folder.GetIDsFromNames(fGuid, Globals.PR_Contact_WebPage) | Utils.PT_TYPELIST.PT_TSTRING);
             // The Email1 tag is resolved only the first time and reused after that.
             if (_prEmail1Address == 0)
-                _prEmail1Address = (Folder.GetIDsFromNames("{00062004-0000-0000-C000-000000000046}", 0x8083) | Utils.PT_TYPELIST.PT_TSTRING);
+                _prEmail1Address = (Folder.GetIDsFromNames("{00062004-0000-0000-C000-000000000046}", Globals.PR_Contact_EmailAddress1) | Utils.PT_TYPELIST.PT_TSTRING);
 
             // Get the Items collection in the Contacts folder.
             var items = Folder.Items;
@@ -123,7 +123,7 @@ namespace CrmSynchAddIn
             // Inserting or moving a column shifts every later index there.
             table.Columns = new object[]
                                {
-                                   0x66700102, // PR_LONGTERM_ENTRYID_FROM_TABLE
+                                   Globals.PR_LONGTERM_ENTRYID_FROM_TABLE,
                                    Utils.PR_ENTRYID,
                                    Utils.PR_DISPLAY_NAME_PREFIX,
                                    Utils.PR_GIVEN_NAME,
@@ -133,7 +133,7 @@ namespace CrmSynchAddIn
                                    prBusinessState,
                                    prBusinessZip,
                                    prBusinessCountry,
-                                   0x3A17001E, // PR_TITLE
+                                   Globals.PR_TITLE,
                                    Utils.PR_BUSINESS_TELEPHONE_NUMBER,
                                    Utils.PR_HOME_TELEPHONE_NUMBER,
                                    Utils.PR_MOBILE_TELEPHONE_NUMBER,
@@ -315,7 +315,7 @@ namespace CrmSynchAddIn
         
         internal void SynchContact(Contact contact, int index)
         {
-            Redemption.RDOContactItem drop = null;
+            Redemption.RDOContactItem rdoContact = null;
             try
             {
                 var contactFullName = GetContactFullName(contact);
@@ -377,7 +377,7 @@ namespace CrmSynchAddIn
                 if (!string.IsNullOrEmpty(synchId))
                 {
                     _logger.Verbose(Class + "SynchContact", "attempting to retrieve existing contact by EntryID");
-                    drop = (Redemption.RDOContactItem)rs.GetMessageFromID(synchId, "");
+                    rdoContact = (Redemption.RDOContactItem)rs.GetMessageFromID(synchId, "");
                 }
                 else
                 {
@@ -387,7 +387,7 @@ namespace CrmSynchAddIn
                 // When no item could be opened (no entry ID, or the stored one no longer
                 // resolves), a new contact is created. The action is forced to List so the full
                 // field copy below runs on it.
-                if (drop == null)
+                if (rdoContact == null)
                 {
                     if (!Globals.CreateContacts)
                     {
@@ -405,11 +405,11 @@ namespace CrmSynchAddIn
                     }
 
                     var items = Folder.Items;
-                    drop = (Redemption.RDOContactItem)items.Add("IPM.Contact");
+                    rdoContact = (Redemption.RDOContactItem)items.Add("IPM.Contact");
                     contact.Status.Action = ServerAction.List;
                 }
 
-                if (drop == null)
+                if (rdoContact == null)
                 {
                     _logger.Error(Class + "SynchContact", "failed to retrieve or create contact for '{0}'; aborting", contactFullName);
                     return;
@@ -422,29 +422,29 @@ namespace CrmSynchAddIn
                     case ServerAction.Insert:
                     case ServerAction.Update:
                         _logger.Info(Class + "SynchContact", "verifying ContactID ({0}) for '{1}'; server action = {2}", contact.ContactID, contactFullName, contact.Status.Action);
-                        var olContactId = drop.ContactID();
+                        var olContactId = rdoContact.ContactID();
                         if (olContactId == 0)
                         {
                             _logger.Info(Class + "SynchContact", "adding ContactID property ({0}) to '{1}'; server action = {2}", contact.ContactID, contactFullName, contact.Status.Action);
-                            drop.SetContactID(contact);
+                            rdoContact.SetContactID(contact);
                             // The cached table is kept in step with the new ID so that later
                             // lookups by ContactID in this run find this item.
-                            UpdateRecordId(_contactsTable, drop.EntryID, contact.ContactID);
+                            UpdateRecordId(_contactsTable, rdoContact.EntryID, contact.ContactID);
                         }
                         else if (olContactId != contact.ContactID)
                         {
                             _logger.Info(Class + "SynchContact", "updating ContactID ({0}) on '{1}'; server action = {2}", contact.ContactID, contactFullName, contact.Status.Action);
-                            drop.SetContactID(contact);
-                            UpdateRecordId(_contactsTable, drop.EntryID, contact.ContactID);
+                            rdoContact.SetContactID(contact);
+                            UpdateRecordId(_contactsTable, rdoContact.EntryID, contact.ContactID);
                         }
                         break;
                     case ServerAction.List:
                     case ServerAction.Overwrite:
                         _logger.Info(Class + "SynchContact", "full sync for '{0}'; server action = {1}", contactFullName, contact.Status.Action);
-                        drop.Title = contact.Prefix;
-                        drop.FirstName = contact.FirstName;
-                        drop.LastName = contact.LastName;
-                        drop.JobTitle = contact.Title;
+                        rdoContact.Title = contact.Prefix;
+                        rdoContact.FirstName = contact.FirstName;
+                        rdoContact.LastName = contact.LastName;
+                        rdoContact.JobTitle = contact.Title;
                         var tmpList = new List<string>();
                         if (!string.IsNullOrEmpty(contact.Address1))
                             tmpList.Add(contact.Address1.Trim());
@@ -455,42 +455,42 @@ namespace CrmSynchAddIn
                         // Non-empty address lines are trimmed and joined with CRLF into one street
                         // field. LoadContactFromDrv later splits that field back on '\r' into
                         // Address1..3.
-                        drop.BusinessAddressStreet = tmpList.Count > 0 ? string.Join("\r\n", tmpList.ToArray()) : "";
-                        drop.BusinessAddressCity = contact.City;
-                        drop.BusinessAddressState = contact.State;
-                        drop.BusinessAddressPostalCode = contact.Zip;
-                        drop.BusinessAddressCountry = contact.Country;
+                        rdoContact.BusinessAddressStreet = tmpList.Count > 0 ? string.Join("\r\n", tmpList.ToArray()) : "";
+                        rdoContact.BusinessAddressCity = contact.City;
+                        rdoContact.BusinessAddressState = contact.State;
+                        rdoContact.BusinessAddressPostalCode = contact.Zip;
+                        rdoContact.BusinessAddressCountry = contact.Country;
                         // Company, web page and body are only overwritten when the server sends a
                         // value, so an empty server field keeps the existing Outlook text.
                         if (!string.IsNullOrEmpty(contact.Company))
-                            drop.CompanyName = contact.Company;
+                            rdoContact.CompanyName = contact.Company;
                         if (!string.IsNullOrEmpty(contact.WebAddress))
-                            drop.WebPage = contact.WebAddress;
+                            rdoContact.WebPage = contact.WebAddress;
                         if (!string.IsNullOrEmpty(contact.ContactNote))
-                            drop.Body = contact.ContactNote;
-                        drop.Email1Address = contact.Email;
-                        drop.BusinessFaxNumber = contact.Fax;
-                        drop.BusinessTelephoneNumber = contact.Phone1;
-                        drop.HomeTelephoneNumber = contact.Phone2;
-                        drop.MobileTelephoneNumber = contact.CellPhone;
+                            rdoContact.Body = contact.ContactNote;
+                        rdoContact.Email1Address = contact.Email;
+                        rdoContact.BusinessFaxNumber = contact.Fax;
+                        rdoContact.BusinessTelephoneNumber = contact.Phone1;
+                        rdoContact.HomeTelephoneNumber = contact.Phone2;
+                        rdoContact.MobileTelephoneNumber = contact.CellPhone;
                         // When an e-mail is present, the address type is set to SMTP and a
                         // resolved SMTP entry ID is set, along with the address and display name.
                         if (!string.IsNullOrEmpty(contact.Email))
                         {
-                            drop.Email1AddressType = "SMTP";
-                            drop.Email1Address = contact.Email;
-                            drop.Email1AddressType = "SMTP";
-                            drop.Email1DisplayName = contact.Email;
-                            drop.Email1EntryID = Utils.CreateResolvedEmailSMTP(contact.Email, contact.Email);
+                            rdoContact.Email1AddressType = "SMTP";
+                            rdoContact.Email1Address = contact.Email;
+                            rdoContact.Email1AddressType = "SMTP";
+                            rdoContact.Email1DisplayName = contact.Email;
+                            rdoContact.Email1EntryID = Utils.CreateResolvedEmailSMTP(contact.Email, contact.Email);
                         }
 
-                        drop.SetContactID(contact);
+                        rdoContact.SetContactID(contact);
 
                         // Save must come before the EntryID is read below, because a newly added
                         // item has no stable entry ID until it is saved.
-                        drop.Save();
+                        rdoContact.Save();
 
-                        UpdateRecordId(_contactsTable, drop.EntryID, contact.ContactID);
+                        UpdateRecordId(_contactsTable, rdoContact.EntryID, contact.ContactID);
                         break;
                 }
             }
@@ -500,8 +500,8 @@ namespace CrmSynchAddIn
             }
             finally
             {
-                if (drop != null)
-                    Utils.DisposeObject(drop);
+                if (rdoContact != null)
+                    Utils.DisposeObject(rdoContact);
                 
                 // periodically clean up
                 if (index % 10 == 1)
@@ -517,7 +517,7 @@ namespace CrmSynchAddIn
         {
             try
             {
-                var msg = (Redemption.RDOMail)session.GetMessageFromID(entryId, null, Type.Missing);
+                var msg = session.GetMessageFromID(entryId, null, Type.Missing);
 
                 if (msg == null) return;
 
@@ -713,9 +713,9 @@ namespace CrmSynchAddIn
                 }
 
                 var session = Folder.Session;
-                var msg2 = (Redemption.RDOMail)session.GetMessageFromID(entryId, Folder.StoreID);
-                if (msg2 != null)
-                    return msg2.Body;
+                var msg = session.GetMessageFromID(entryId, Folder.StoreID);
+                if (msg != null)
+                    return msg.Body;
             }
             catch (Exception ex)
             {

@@ -101,7 +101,7 @@ namespace CrmSynchAddIn
                     if (string.IsNullOrEmpty(entryId))
                         continue;
 
-                    var msg = (RDOMail)session.GetMessageFromID(entryId, Folder.StoreID);
+                    var msg = session.GetMessageFromID(entryId, Folder.StoreID);
                     if (msg == null)
                         continue;
 
@@ -584,7 +584,7 @@ namespace CrmSynchAddIn
             {
                 // This overload takes no store ID, unlike the other lookups. PrLastSynchDate is
                 // set twice to the same value.
-                var msg = (RDOMail)session.GetMessageFromID(entryId);
+                var msg = session.GetMessageFromID(entryId);
                 if (msg == null) return;
 
                 msg.Fields[PrLastSynchDate] = @event.LastUpdated;
@@ -671,9 +671,8 @@ namespace CrmSynchAddIn
                             break;
 
                         // Column indexes here must match the proptag order in GetMapiTable: 15 is
-                        // PR_MESSAGE_CLASS. The second argument is the property type: 30 string,
-                        // 64 time, 11 bool, 3 long.
-                        string msgClass = Convert.ToString(Utils.GetRowValue(tblCols.GetValue(15), 30));
+                        // PR_MESSAGE_CLASS. The second argument is the property type.
+                        string msgClass = Convert.ToString(Utils.GetRowValue(tblCols.GetValue(15), PtString8));
                         // Other message classes are skipped so that stray items in the calendar
                         // folder do not enter the table. StartsWith also keeps subclasses of
                         // IPM.Appointment.
@@ -687,16 +686,16 @@ namespace CrmSynchAddIn
                             entryId = Utils.GetEntryIdFromRow(tblCols.GetValue(1));
                         
                         nextRow["EntryID"] = entryId;
-                        nextRow["Subject"] = Utils.GetRowValue(tblCols.GetValue(2), 30);
-                        nextRow["Location"] = Utils.GetRowValue(tblCols.GetValue(3), 30);
-                        nextRow["Start"] = Utils.GetRowValue(tblCols.GetValue(4), 64);
-                        nextRow["End"] = Utils.GetRowValue(tblCols.GetValue(5), 64);
-                        nextRow["AllDay"] = Utils.GetRowValue(tblCols.GetValue(6), 11);
-                        nextRow["Body"] = Utils.GetRowValue(tblCols.GetValue(7), 30);
-                        nextRow["LastModified"] = Utils.GetRowValue(tblCols.GetValue(8), 64);
-                        nextRow["Sensitivity"] = Utils.GetRowValue(tblCols.GetValue(9), 3);
+                        nextRow["Subject"] = Utils.GetRowValue(tblCols.GetValue(2), PtString8);
+                        nextRow["Location"] = Utils.GetRowValue(tblCols.GetValue(3), PtString8);
+                        nextRow["Start"] = Utils.GetRowValue(tblCols.GetValue(4), PtSystime);
+                        nextRow["End"] = Utils.GetRowValue(tblCols.GetValue(5), PtSystime);
+                        nextRow["AllDay"] = Utils.GetRowValue(tblCols.GetValue(6), PtBoolean);
+                        nextRow["Body"] = Utils.GetRowValue(tblCols.GetValue(7), PtString8);
+                        nextRow["LastModified"] = Utils.GetRowValue(tblCols.GetValue(8), PtSystime);
+                        nextRow["Sensitivity"] = Utils.GetRowValue(tblCols.GetValue(9), PtLong);
 
-                        var callbackid = Convert.ToInt32(Utils.GetRowValue(tblCols.GetValue(10), 3));
+                        var callbackid = Convert.ToInt32(Utils.GetRowValue(tblCols.GetValue(10), PtLong));
                         nextRow["CallBackID"] = callbackid;
                         // A second item with the same positive CallBackID marks that ID as
                         // duplicated. Each ID is listed once, however many copies exist, and
@@ -714,12 +713,12 @@ namespace CrmSynchAddIn
                             }
                         }
                         
-                        nextRow["LastSynchDate"] = Convert.ToDateTime(Utils.GetRowValue(tblCols.GetValue(11), 64));
-                        nextRow["To"] = Utils.GetRowValue(tblCols.GetValue(12), 30);
-                        nextRow["CC"] = Utils.GetRowValue(tblCols.GetValue(13), 30);
-                        nextRow["BCC"] = Utils.GetRowValue(tblCols.GetValue(14), 30);
-                        nextRow["IsRecurring"] = Utils.GetRowValue(tblCols.GetValue(16), 11);
-                        var remoteLastModified = Convert.ToDateTime(Utils.GetRowValue(tblCols.GetValue(17), 64));
+                        nextRow["LastSynchDate"] = Convert.ToDateTime(Utils.GetRowValue(tblCols.GetValue(11), PtSystime));
+                        nextRow["To"] = Utils.GetRowValue(tblCols.GetValue(12), PtString8);
+                        nextRow["CC"] = Utils.GetRowValue(tblCols.GetValue(13), PtString8);
+                        nextRow["BCC"] = Utils.GetRowValue(tblCols.GetValue(14), PtString8);
+                        nextRow["IsRecurring"] = Utils.GetRowValue(tblCols.GetValue(16), PtBoolean);
+                        var remoteLastModified = Convert.ToDateTime(Utils.GetRowValue(tblCols.GetValue(17), PtSystime));
                         // Items with no CRM LastModified stamp fall back to their LastSynchDate,
                         // so this column always holds a date.
                         nextRow["ServerLastModified"] = remoteLastModified == DateTime.MinValue ? nextRow["LastSynchDate"] : remoteLastModified;
@@ -760,32 +759,32 @@ namespace CrmSynchAddIn
                 _prCrmCallBackId 		= Folder.GetIDsFromNames(PsPublicStrings, "CRMTools.CallBackID") | PtLong;
                 _prCrmLastSynchDate     = Folder.GetIDsFromNames(PsPublicStrings, "CRMTools.LastSynchDate") | PtSystime;
                 _prCrmLastModified      = Folder.GetIDsFromNames(PsPublicStrings, "CRMTools.LastModified") | PtSystime;
-                _prLocation 			= Folder.GetIDsFromNames(PsAppointment, 0x8208) | PtString8;
-                _prStart 				= Folder.GetIDsFromNames(PsAppointment, 0x820D) | PtSystime;
-                _prEnd 	= Folder.GetIDsFromNames(PsAppointment, 0x820E) | PtSystime;
-                _prAllDayEvent 			= Folder.GetIDsFromNames(PsAppointment, 0x8215) | PtBoolean;
-	            _prIsRecurring 			= Folder.GetIDsFromNames(PsAppointment, 0x8223) | PtBoolean;
+                _prLocation 			= Folder.GetIDsFromNames(PsAppointment, Globals.PR_Appt_Location) | PtString8;
+                _prStart 				= Folder.GetIDsFromNames(PsAppointment, Globals.PR_Appt_Start) | PtSystime;
+                _prEnd 	= Folder.GetIDsFromNames(PsAppointment, Globals.PR_Appt_End) | PtSystime;
+                _prAllDayEvent 			= Folder.GetIDsFromNames(PsAppointment, Globals.PR_Appt_AllDayEvent) | PtBoolean;
+	            _prIsRecurring 			= Folder.GetIDsFromNames(PsAppointment, Globals.PR_Appt_Is_Recurring) | PtBoolean;
 
                 items = Folder.Items;
 
                 // create a MAPITable object for the current folder
                 itemTbl = items.MAPITable;
-                proptag[0]			    = 0x66700102; // PR_LONGTERM_ENTRYID_FROM_TABLE
-	            proptag[1]      		= 0x0FFF0102; // PR_ENTRYID
-	            proptag[2]      		= 0x0037001E; // PR_SUBJECT
+                proptag[0]			    = Globals.PR_LONGTERM_ENTRYID_FROM_TABLE;
+	            proptag[1]      		= Utils.PR_ENTRYID;
+	            proptag[2]      		= Utils.PR_SUBJECT;
 	            proptag[3]              = _prLocation;
 	            proptag[4]      		= _prStart;
 	            proptag[5]              = _prEnd;
 	            proptag[6]              = _prAllDayEvent;
-	            proptag[7]				= 0x1000001E; // PR_BODY
-	            proptag[8]              = 0x30080040; // PR_LAST_MODIFICATION_TIME
-	            proptag[9]				= 0x00360003; // PR_SENSITIVITY
+	            proptag[7]				= Utils.PR_BODY;
+	            proptag[8]              = Utils.PR_LAST_MODIFICATION_TIME;
+	            proptag[9]				= Utils.PR_SENSITIVITY;
 	            proptag[10]             = _prCrmCallBackId;
 	            proptag[11]             = _prCrmLastSynchDate;
-	            proptag[12]             = 0x0E04001E; // PR_DISPLAY_TO
-	            proptag[13]             = 0x0E03001E; // PR_DISPLAY_CC
-	            proptag[14]             = 0x0E02001E; // PR_DISPLAY_BCC
-	            proptag[15]				= 0x001A001E; // PR_MESSAGE_CLASS
+	            proptag[12]             = Globals.PR_DISPLAY_TO;
+	            proptag[13]             = Globals.PR_DISPLAY_CC;
+	            proptag[14]             = Globals.PR_DISPLAY_BCC;
+	            proptag[15]				= Utils.PR_MESSAGE_CLASS;
 	            proptag[16]             = _prIsRecurring;
 	            proptag[17]             = _prCrmLastModified;
                 
@@ -953,7 +952,7 @@ namespace CrmSynchAddIn
             // both come from it.
             _logger = Logger.GetInstance();
             RDOSession session = Utils.GetRdoSession();
-            Folder = (RDOFolder)session.GetDefaultFolder(rdoDefaultFolders.olFolderCalendar);
+            Folder = session.GetDefaultFolder(rdoDefaultFolders.olFolderCalendar);
             _logger = Logger.GetInstance();
             // The table is a snapshot taken here. Items that SynchEvent creates, updates or
             // deletes are written back to it by the record helpers, so later events in the same
