@@ -64,22 +64,22 @@ namespace CrmSynchAddIn.Utilities
                 // listed, such as 4, add nothing beyond the type number itself.
                 switch (@event.RecurrenceType)
                 {
-                    case 0: // daily
+                    case (int)OlRecurrenceType.olRecursDaily: // daily
                         buf.Append(@event.Interval);
                         break;
-                    case 1: // weekly
+                    case (int)OlRecurrenceType.olRecursWeekly: // weekly
                         buf.Append(@event.Interval);
                         buf.Append(@event.DayOfWeekMask);
                         break;
-                    case 2: // monthly
+                    case (int)OlRecurrenceType.olRecursMonthly: // monthly
                         buf.Append(@event.DayOfMonth);
                         buf.Append(@event.Interval);
                         break;
-                    case 3: // nth weekday of every X months
+                    case (int)OlRecurrenceType.olRecursMonthNth: // nth weekday of every X months
                         buf.Append(@event.Instance);
                         buf.Append(@event.DayOfWeekMask);
                         break;
-                    case 5: // yearly
+                    case (int)OlRecurrenceType.olRecursYearly: // yearly
                         buf.Append(@event.Interval);
                         buf.Append(@event.DayOfMonth);
                         break;
@@ -167,8 +167,6 @@ namespace CrmSynchAddIn.Utilities
             // A Sensitivity value of 1 is treated here the same as olPrivate in the Interop
             // overload.
             if (appt.Sensitivity == 1) return null;
-            // LastModificationTime is read once into a local and then converted to UTC.
-            DateTime lastModifiedOn = appt.LastModificationTime;
 
             CallBackEvent cb = new CallBackEvent()
             {
@@ -178,7 +176,7 @@ namespace CrmSynchAddIn.Utilities
                 EventLocation = appt.Location,
                 CallBackStart = DateTime.SpecifyKind(appt.Start, DateTimeKind.Local),
                 CallBackEnd = DateTime.SpecifyKind(appt.End, DateTimeKind.Local),
-                LastUpdated = lastModifiedOn.ToUniversalTime(),
+                LastUpdated = appt.LastModificationTime.ToUniversalTime(),
                 CallBackID = appt.CallBackId(),
                 LastSynchDate = appt.LastUpdated()
             };
@@ -485,13 +483,11 @@ namespace CrmSynchAddIn.Utilities
                 // and minute added to the later of today or the pattern start.
                 if(pattern.PatternStartDate < firstDate)
                 {
-                    var dt = firstDate.AddHours(occurTime.Hour);
-                    firstDate = dt.AddMinutes(occurTime.Minute);
+                    firstDate = firstDate.AddHours(occurTime.Hour).AddMinutes(occurTime.Minute);
                 }
                 else
                 {
-                    var dt = pattern.PatternStartDate.AddHours(occurTime.Hour);
-                    firstDate = dt.AddMinutes(occurTime.Minute);
+                    firstDate = pattern.PatternStartDate.AddHours(occurTime.Hour).AddMinutes(occurTime.Minute);
                 }
 
                 // An ending pattern shortens the window. For example, an end date three months out
@@ -556,7 +552,6 @@ namespace CrmSynchAddIn.Utilities
                 rdoPattern = appt.GetRecurrencePattern();
                 rdoExceptions = rdoPattern.Exceptions;
 
-                DateTime patternStart = rdoPattern.PatternStartDate;
                 // Starts from the first pattern date on or after today, so the one-year window
                 // lines up with a real occurrence time.
                 DateTime firstDate = FindFirstDate(rdoPattern);
@@ -697,7 +692,7 @@ namespace CrmSynchAddIn.Utilities
                             if (hasData) exceptMap.Append("[]");
                             // Times are written as UTC in sortable "s" format with a fixed ".000Z"
                             // suffix, so seconds are kept and milliseconds are always zero.
-                            exceptMap.Append(ex.OriginalDate.ToUniversalTime().ToString("s") + ".000Z|"  +
+                            exceptMap.Append(originalDate.ToString("s") + ".000Z|"  +
                                              appt.Start.ToUniversalTime().ToString("s") + ".000Z|"     +
                                              appt.Duration      +      "|" +   appt.Subject           +   "|" +
                                              appt.Location);
@@ -841,7 +836,7 @@ namespace CrmSynchAddIn.Utilities
                 // early; dates before the window are not filtered out after that.
                 while (left < right)
                 {
-                    var mid = Convert.ToInt32(left + (right - left) / 2);
+                    var mid = left + (right - left) / 2;
                     try
                     {
                         ex = exceptions[mid];
@@ -888,8 +883,7 @@ namespace CrmSynchAddIn.Utilities
                 // in both those cases we should just return -1
                 if (ex.OriginalDate > lastDate)
                 {
-                    DateTime start = ex.StartDateTime;
-                    if (start > lastDate)
+                    if (ex.StartDateTime > lastDate)
                     {
                         return -1;
                     }
@@ -899,8 +893,7 @@ namespace CrmSynchAddIn.Utilities
                 if (ex.OriginalDate < firstDate)
                 {
                     if (ex.Deleted) return -1;
-                    DateTime end = ex.EndDateTime;
-                    if (end < firstDate)
+                    if (ex.EndDateTime < firstDate)
                     {
                         return -1;
                     }
@@ -908,7 +901,7 @@ namespace CrmSynchAddIn.Utilities
 
                 while (left < right)
                 {
-                    var mid = Convert.ToInt32(left + (right - left) / 2);
+                    var mid = left + (right - left) / 2;
                     try
                     {
                         ex = exceptions.Item(mid);
@@ -999,8 +992,6 @@ namespace CrmSynchAddIn.Utilities
         /// </summary>
         private static String GetOccurrences(RDORecurrencePattern pattern, DateTime firstDate, DateTime lastDate)
         {
-            RDOAppointmentItem occurrence = null;
-
             List<string> occurMaps = new List<string>();
 
             for (DateTime iter = firstDate; iter > DateTime.MinValue && iter <= lastDate; iter = GetNextDate(pattern, iter))
@@ -1090,11 +1081,9 @@ namespace CrmSynchAddIn.Utilities
 
                 case rdoRecurrenceType.rdoRecursMonthNth:
                     var tDate = lastDate.AddMonths(pattern.Interval);
-                    var nYear = tDate.Year;
-                    var nMonth = tDate.Month;
                     // Monthly-nth starts from the first day of the target month, keeping the time
                     // of day.
-                    var fDate = new DateTime(nYear, nMonth, 1, tDate.Hour, tDate.Minute, 0);
+                    var fDate = new DateTime(tDate.Year, tDate.Month, 1, tDate.Hour, tDate.Minute, 0);
 
                     switch (pattern.Instance)
                     {
@@ -1230,9 +1219,9 @@ namespace CrmSynchAddIn.Utilities
         private static string ComputeHash(string input)
         {
             byte[] messageBytes = Encoding.UTF8.GetBytes(input);
-            SHA256Managed sha256hashString = new SHA256Managed();
+            SHA256Managed sha256 = new SHA256Managed();
 
-            return Convert.ToBase64String(sha256hashString.ComputeHash(messageBytes));
+            return Convert.ToBase64String(sha256.ComputeHash(messageBytes));
         }
 
         /// <summary>

@@ -108,8 +108,7 @@ namespace CrmSynchAddIn.Utilities
         public static string GetEntryIdFromRow(object value)
         {
             if (!(value is object[])) return string.Empty;
-            var entryId = (object[])value;
-            return BinaryToHexString(entryId);
+            return BinaryToHexString(value);
         }
 
         /// <summary>
@@ -159,12 +158,11 @@ namespace CrmSynchAddIn.Utilities
         /// </summary>
         public static string CreateResolvedEmailSMTP(string strDisplayName, string strSMTP)
         {
-            string atd  = "00000000812B1FA4BEA310199D6E00DD010F540200000110"; /* Constant Header - Flags */
-            string atb  = ToBinaryString(strDisplayName);                     /* Convert Display Name to Binary */
-            string atk1 = ToBinaryString("SMTP");                             /* Constant which Identifies the Value as an SMTP Address */
-            string atk2 = ToBinaryString(strSMTP);                            /* Convert SMTP Email Address to Binary */
-            string atr  = String.Format("{0}{1}00{2}00{3}00", atd, atb, atk1, atk2);
-            return atr;
+            string header         = "00000000812B1FA4BEA310199D6E00DD010F540200000110"; /* Constant Header - Flags */
+            string displayNameHex = ToBinaryString(strDisplayName);                     /* Convert Display Name to Binary */
+            string addressTypeHex = ToBinaryString("SMTP");                             /* Constant which Identifies the Value as an SMTP Address */
+            string smtpAddressHex = ToBinaryString(strSMTP);                            /* Convert SMTP Email Address to Binary */
+            return String.Format("{0}{1}00{2}00{3}00", header, displayNameHex, addressTypeHex, smtpAddressHex);
         }
 
         /// <summary>
@@ -496,16 +494,16 @@ namespace CrmSynchAddIn.Utilities
         {
             switch (interval)
             {
-                case 0:
-                case 1:
-                case 2:
-                case 3:
+                case (int)Globals.Interval.Hourly:
+                case (int)Globals.Interval.Daily:
+                case (int)Globals.Interval.Weekly:
+                case (int)Globals.Interval.Monthly:
                     return interval+3;
-                case 5:
+                case (int)Globals.Interval.FiveMin:
                     return 0;
-                case 15:
+                case (int)Globals.Interval.FifteenMin:
                     return 1;
-                case 30:
+                case (int)Globals.Interval.ThirtyMin:
                     return 2;
                 default:
                     return 3;
@@ -524,21 +522,21 @@ namespace CrmSynchAddIn.Utilities
             switch (Convert.ToString(selectedItem))
             {
                 case "5 mins":
-                    return 5;
+                    return (int)Globals.Interval.FiveMin;
                 case "15 mins":
-                    return 15;
+                    return (int)Globals.Interval.FifteenMin;
                 case "30 mins":
-                    return 30;
+                    return (int)Globals.Interval.ThirtyMin;
                 case "hour":
-                    return 0;
+                    return (int)Globals.Interval.Hourly;
                 case "day":
-                    return 1;
+                    return (int)Globals.Interval.Daily;
                 case "week":
-                    return 2;
+                    return (int)Globals.Interval.Weekly;
                 case "month":
-                    return 3;
+                    return (int)Globals.Interval.Monthly;
                 default:
-                    return 0;
+                    return (int)Globals.Interval.Hourly;
             }
         }
 

@@ -25,7 +25,6 @@ namespace CrmSynchAddIn.Utilities.RijndaelManaged_Encryption
         public byte[] EncryptB(string input, byte[] key, byte[] iv)
         {
             var provider = new RijndaelManaged();
-            const string methodName = Class + "EncryptB";
             if (string.IsNullOrEmpty(input)) return null;
 
             try
@@ -58,7 +57,6 @@ namespace CrmSynchAddIn.Utilities.RijndaelManaged_Encryption
         public string DecryptB(byte[] encrypted, byte[] key, byte[] iv)
         {
             var provider = new RijndaelManaged();
-            const string methodName = Class + "DecryptB";
             try
             {
                 if (encrypted == null || encrypted.Length < 0) return null;
