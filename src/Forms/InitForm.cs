@@ -602,13 +602,13 @@ namespace CrmSynchAddIn.Forms
         {
             try
             {
-                bool flag= false;
+                bool selected= false;
                 DataView dv;
-                //convert private to synch, flag = true
+                //convert private to synch, selected = true
                 if (lvSource.Name.Equals("lvwPrivate"))
                 {
                     dv = _privateView;
-                    flag = true;
+                    selected = true;
                 }
                 else
                 {
@@ -618,7 +618,7 @@ namespace CrmSynchAddIn.Forms
                 // dv.Count.
                 for (int i = dv.Count-1; i >=0; i--)
                      {
-                    dv[i]["Selected"] = flag;
+                    dv[i]["Selected"] = selected;
                 }
                 lvSource.VirtualListSize = 0;
                 // Once every row is on one side, the target holds the whole table, so its size is
@@ -942,7 +942,7 @@ namespace CrmSynchAddIn.Forms
                 // Builds "Last, First" and tidies it. "Smith, " trims to "Smith," and then becomes
                 // "Smith". ", Bob" becomes "Bob". ", " trims to ",", which becomes empty, and then
                 // Company is used.
-                string returnValue = Convert.ToString(thisContact.LastName + ", " + thisContact.FirstName).Trim();
+                string returnValue = (thisContact.LastName + ", " + thisContact.FirstName).Trim();
                 if (returnValue.EndsWith(","))
                 {
                     returnValue = returnValue.Substring(0, returnValue.Length - 1);
