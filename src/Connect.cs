@@ -537,7 +537,6 @@ namespace CrmSynchAddIn
         /// </summary>
         private void ShowTechSupport()
         {
-
             var newItem = (MailItem)_outlookApp.CreateItem(OlItemType.olMailItem);
 
             var sb = new StringBuilder();
